@@ -510,7 +510,6 @@ Partial Public Class Enterprise
                 ''' Plain holder of one category's settings and counters; each property only
                 ''' stores and returns its field.
                 ''' </summary>
-                Private DataProvider As New DataProvider
                 Private _DomainId As Integer
                 Private _ForumId As Integer
                 Private _CategoryId As Integer

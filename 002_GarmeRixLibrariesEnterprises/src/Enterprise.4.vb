@@ -84,9 +84,17 @@ Partial Public Class Enterprise
                         ' Call the MyBase constructor
                         MyBase.New(DomainId, ForumId, CategoryId, ParentCategoryId, _
                                       Name, OrderInt, Level, CategoryChilds, _
-                                      HaveWritePermissionsUserTypes, ListModeratorsIds, LanguageId, _
-                                      CultureId, Sort, PictureUrl, MetaTitle, MetaDescription, _
-                                      MetaKeywords, AllowAnonymousPosts, AllowAnonymousThreads, UseVirtualUrls)
+                                      HaveWritePermissionsUserTypes, ListModeratorsIds)
+                        Me.LanguageId = LanguageId
+                        Me.CultureId = CultureId
+                        Me.Sort = Sort
+                        Me.PictureUrl = PictureUrl
+                        Me.MetaTitle = MetaTitle
+                        Me.MetaDescription = MetaDescription
+                        Me.MetaKeywords = MetaKeywords
+                        Me.AllowAnonymousPosts = AllowAnonymousPosts
+                        Me.AllowAnonymousThreads = AllowAnonymousThreads
+                        Me.UseVirtualUrls = UseVirtualUrls
 
                         ' Handle this class' constructor
                         Me.NameTranslated = NameTranslated
@@ -119,8 +127,8 @@ Partial Public Class Enterprise
                         ' --
                         dt = DataProvider.GetDataTable("[Forums.Category.Language.GetSomeData]", CommandType.StoredProcedure, myArrayList, True)
                         ' --
-                        Me.UseVirtualUrls = dt(0).Item(0)
-                        Me.NameTranslated = dt(0).Item(1)
+                        Me.UseVirtualUrls = dt.Rows(0).Item(0)
+                        Me.NameTranslated = dt.Rows(0).Item(1)
                     End Sub
 #End Region
 

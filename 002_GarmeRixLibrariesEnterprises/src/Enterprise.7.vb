@@ -141,6 +141,9 @@ Partial Public Class Enterprise
                     Category = 2
                     Thread = 3
                     PageOfPagination = 4
+                    BusinessIdType = 5
+                    ThreadIdType = 6
+                    PageOfPaginationIdType = 7
                 End Enum
 
                 ''' <summary>
@@ -150,6 +153,7 @@ Partial Public Class Enterprise
                     Basic = 0
                     Language = 1
                     LanguageAndCulture = 2
+                    Language_CulturePerLanguage = 3
                 End Enum
             End Class
 
