@@ -1,9 +1,8 @@
-Imports System.IO
-Imports System.Web
 Imports GarmeRix.Libraries.Common
 Imports GarmeRix.Libraries.DataProviders
 
 Public Class BuildTests
+    Inherits WebTest
 
     <Fact>
     Public Sub DataProviderReadsItsSectionFromTheConfig()
@@ -18,13 +17,11 @@ Public Class BuildTests
 
     <Fact>
     Public Sub HtmlToolsGivesTheCurrentUrlAndUrlSafeTitles()
-        HttpContext.Current = New HttpContext(New HttpRequest("", "http://www.example.com/forum/c12/?l=es&cu=MX", "l=es&cu=MX"), New HttpResponse(New StringWriter))
-        Try
-            Dim Tools As New HtmlTools
-            Assert.Equal("http://example.com/forum/c12/?l=es&cu=MX", Tools.GetCurrentUrl(HtmlTools.eDomainStrFormat.NoWww_Http_WithoutSlash))
-            Assert.Equal("cafe-y-cana-2024", Tools.FormatForUrlValid("  Café y Caña, 2024!"))
-        Finally
-            HttpContext.Current = Nothing
-        End Try
+        InRequest("http://www.example.com/forum/c12/?l=es&cu=MX",
+                  Sub()
+                      Dim Tools As New HtmlTools
+                      Assert.Equal("http://example.com/forum/c12/?l=es&cu=MX", Tools.GetCurrentUrl(HtmlTools.eDomainStrFormat.NoWww_Http_WithoutSlash))
+                      Assert.Equal("cafe-y-cana-2024", Tools.FormatForUrlValid("  Café y Caña, 2024!"))
+                  End Sub)
     End Sub
 End Class

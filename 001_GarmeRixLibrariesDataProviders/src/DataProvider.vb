@@ -175,7 +175,7 @@ Public Class DataProvider
                         'Si la fecha o dato cambia en SQL (update o insert) se re-ejecutan los registros
                         Dim dependency As New System.Web.Caching.SqlCacheDependency(command)
 
-                        command.NotificationAutoEnlist = True
+                        ' NotificationAutoEnlist is True by default; Mono does not implement its setter.
 
                         Dim Transaction As SqlTransaction
                         ' The fill runs inside a transaction that is committed right after it.

@@ -1,0 +1,16 @@
+#!/usr/bin/env bash
+# Starts the machine's PostgreSQL cluster when it is down, then makes the database garmerix
+# anew (owner garmerix, password garmerix) and loads schema.sql and procedures.sql into it.
+set -eu
+cd "$(dirname "$0")"
+cluster=$(pg_lsclusters -h | head -n 1)
+[ -n "$cluster" ] || { echo "no PostgreSQL cluster" >&2; exit 1; }
+read -r version name port status _ <<< "$cluster"
+[ "$status" = online ] || pg_ctlcluster "$version" "$name" start
+psql_() { su postgres -c "psql -v ON_ERROR_STOP=1 -q $*"; }
+psql_ "-c \"DROP DATABASE IF EXISTS garmerix WITH (FORCE)\""
+psql_ "-c \"DO \\\$\\\$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'garmerix') THEN CREATE ROLE garmerix LOGIN PASSWORD 'garmerix'; END IF; END \\\$\\\$\""
+psql_ "-c \"CREATE DATABASE garmerix OWNER garmerix\""
+for f in schema.sql procedures.sql "$@"; do
+    PGPASSWORD=garmerix psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U garmerix -d garmerix -f "$f"
+done
