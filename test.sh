@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build BackEnd.slnx -nologo -v q || exit 1
 read -r pg_version pg_name _ pg_status _ <<< "$(pg_lsclusters -h | head -n 1)"
-bash Database/load.sh || exit 1
+bash Database/load.sh "$PWD/tests/seed.sql" || exit 1
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll > /tmp/backend-sqlserver.log 2>&1 &
 server=$!
 stop() {

@@ -10,7 +10,7 @@ read -r version name port status _ <<< "$cluster"
 psql_() { su postgres -c "psql -v ON_ERROR_STOP=1 -q $*"; }
 psql_ "-c \"DROP DATABASE IF EXISTS garmerix WITH (FORCE)\""
 psql_ "-c \"DO \\\$\\\$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'garmerix') THEN CREATE ROLE garmerix LOGIN PASSWORD 'garmerix'; END IF; END \\\$\\\$\""
-psql_ "-c \"CREATE DATABASE garmerix OWNER garmerix\""
+psql_ "-c \"CREATE DATABASE garmerix OWNER garmerix ENCODING 'UTF8' LC_COLLATE 'C' LC_CTYPE 'C' TEMPLATE template0\""
 for f in schema.sql procedures.sql "$@"; do
-    PGPASSWORD=garmerix psql -v ON_ERROR_STOP=1 -q -h 127.0.0.1 -U garmerix -d garmerix -f "$f"
+    PGPASSWORD=garmerix psql -v ON_ERROR_STOP=1 -q -o /dev/null -h 127.0.0.1 -U garmerix -d garmerix -f "$f"
 done

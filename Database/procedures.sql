@@ -48,3 +48,82 @@ LANGUAGE sql AS $$
     VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20)
     RETURNING "EnterpriseId", "DomainId", "DomainsGroupId", "ParentDomainId", "ParentDomainsGroupId"
 $$;
+
+CREATE FUNCTION "Domains.GetDomainIdByUrl"("Url" text) RETURNS TABLE ("DomainId" integer)
+LANGUAGE sql AS $$ SELECT d."DomainId" FROM "Domains" d WHERE d."Url" = $1 $$;
+
+-- The domain, every domain above it through ParentDomainId and every domain below it. An id
+-- that is NULL comes back as 0, as the domain's own loader leaves it.
+CREATE FUNCTION "Domains.SelectHierarchyUpAndDown"("DomainId" integer)
+RETURNS TABLE ("EnterpriseId" integer, "DomainId" integer, "DomainsGroupId" integer, "ParentDomainId" integer, "ParentDomainsGroupId" integer,
+    "SubDomainId" integer, "AffiliedOfDomainId" integer, "AllowSubDomains" boolean, "AllowAffiliedSubDomains" boolean, "DefaultLanguageId" text,
+    "DefaultCultureId" text, "Url" text, "Name" text, "LanguageRedirectEnabled" boolean, "PathLanguageRedirectEnabled" boolean, "Theme" boolean,
+    "Title" text, "SubTitle" text)
+LANGUAGE sql AS $$
+    WITH RECURSIVE "Up" AS (
+        SELECT d.* FROM "Domains" d WHERE d."DomainId" = $1
+        UNION SELECT p.* FROM "Domains" p JOIN "Up" u ON p."DomainId" = u."ParentDomainId"
+    ), "Down" AS (
+        SELECT d.* FROM "Domains" d WHERE d."ParentDomainId" = $1
+        UNION SELECT c.* FROM "Domains" c JOIN "Down" w ON c."ParentDomainId" = w."DomainId"
+    )
+    SELECT h."EnterpriseId", h."DomainId", coalesce(h."DomainsGroupId", 0), coalesce(h."ParentDomainId", 0), coalesce(h."ParentDomainsGroupId", 0),
+        coalesce(h."SubDomainId", 0), coalesce(h."AffiliedOfDomainId", 0), h."AllowSubDomains", h."AllowAffiliedSubDomains", h."DefaultLanguageId",
+        h."DefaultCultureId", h."Url", h."Name", h."LanguageRedirectEnabled", h."PathLanguageRedirectEnabled", h."Theme", h."Title", h."SubTitle"
+    FROM (SELECT * FROM "Up" UNION SELECT * FROM "Down") h ORDER BY h."DomainId"
+$$;
+
+CREATE FUNCTION "Domains.Delete"("DomainId" integer, "EnterpriseId" integer, "UserId" integer) RETURNS TABLE ("HasDomainsGroup" boolean)
+LANGUAGE sql AS $$
+    DELETE FROM "Domains.Users" du USING "Domains" d
+    WHERE du."DomainId" = d."DomainId" AND d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3;
+    DELETE FROM "Domains" d WHERE d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3
+    RETURNING d."DomainsGroupId" IS NOT NULL
+$$;
+
+-- Custom data (002 Enterprise.vb, Enterprise.2.vb, Enterprise.8.vb). A language or culture left
+-- out selects every one.
+CREATE FUNCTION "Users.CustomFields.Names.Languages.Select"("DomainId" integer, "LanguageId" text DEFAULT NULL, "CultureId" text DEFAULT NULL)
+RETURNS TABLE ("Name" text, "IsMandatory" boolean, "NameTranslated" text, "CustomFieldId" integer, "DataTypeId" integer, "DataType" text,
+    "CustomDataTypeId" integer, "CustomDataType" text, "Lenght" integer, "Description" text, "DefaultBitValue" boolean)
+LANGUAGE sql AS $$
+    SELECT f."Name", f."IsMandatory", n."NameTranslated", f."CustomFieldId", f."DataTypeId", t."DataType",
+        coalesce(f."CustomDataTypeId", 0), coalesce(c."CustomDataTypeName", ''), f."Lenght", coalesce(n."Description", ''), f."DefaultBitValue"
+    FROM "Users.CustomFields" f
+    JOIN "Users.CustomFields.Names.Languages" n ON n."CustomFieldId" = f."CustomFieldId"
+    JOIN "DataTypes" t ON t."DataTypeId" = f."DataTypeId"
+    LEFT JOIN "Enterprises.CustomDataTypes" c ON c."CustomDataTypeId" = f."CustomDataTypeId"
+    WHERE f."DomainId" = $1 AND ($2 IS NULL OR n."LanguageId" = $2) AND ($3 IS NULL OR n."CultureId" = $3)
+    ORDER BY f."CustomFieldId", n."LanguageId", n."CultureId"
+$$;
+
+CREATE FUNCTION "Users.CustomFields.Names.Values.Select"("DomainId" integer, "UserId" integer, "LanguageId" text, "CultureId" text)
+RETURNS TABLE ("Name" text, "IsMandatory" boolean, "NameTranslated" text, "CustomFieldId" integer, "DataTypeId" integer, "DataType" text,
+    "CustomDataTypeId" integer, "CustomDataType" text, "Lenght" integer, "Description" text, "DefaultBitValue" boolean,
+    "Value" text, "CustomValueId" integer, "CustomValue" text, "CustomValueTranslated" text)
+LANGUAGE sql AS $$
+    SELECT l."Name", l."IsMandatory", l."NameTranslated", l."CustomFieldId", l."DataTypeId", l."DataType", l."CustomDataTypeId", l."CustomDataType",
+        l."Lenght", l."Description", l."DefaultBitValue", coalesce(v."Value", ''), coalesce(v."CustomValueId", 0),
+        coalesce((SELECT cv."Value" FROM "Enterprises.CustomDataTypes.Values" cv WHERE cv."CustomDataTypeId" = l."CustomDataTypeId"
+            AND cv."ValueId" = v."CustomValueId" ORDER BY cv."CultureId" = 'ALL' DESC, cv."LanguageId" LIMIT 1), ''),
+        coalesce((SELECT cv."Value" FROM "Enterprises.CustomDataTypes.Values" cv WHERE cv."CustomDataTypeId" = l."CustomDataTypeId"
+            AND cv."ValueId" = v."CustomValueId" AND cv."LanguageId" = $3 ORDER BY cv."CultureId" = $4 DESC LIMIT 1), '')
+    FROM "Users.CustomFields.Names.Languages.Select"($1, $3, $4) l
+    LEFT JOIN "Users.CustomFields.Values" v ON v."CustomFieldId" = l."CustomFieldId" AND v."UserId" = $2
+$$;
+
+CREATE FUNCTION "Enterprises.CustomDataTypes.Values.Select"("CustomDataTypeId" integer, "LanguageId" text DEFAULT NULL, "CultureId" text DEFAULT NULL)
+RETURNS TABLE ("ValueId" integer, "Value" text, "CustomDataTypeName" text)
+LANGUAGE sql AS $$
+    SELECT v."ValueId", v."Value", c."CustomDataTypeName"
+    FROM "Enterprises.CustomDataTypes.Values" v JOIN "Enterprises.CustomDataTypes" c ON c."CustomDataTypeId" = v."CustomDataTypeId"
+    WHERE v."CustomDataTypeId" = $1 AND ($2 IS NULL OR v."LanguageId" = $2) AND ($3 IS NULL OR v."CultureId" = $3)
+    ORDER BY v."ValueId", v."LanguageId", v."CultureId"
+$$;
+
+CREATE FUNCTION "Languages.Languages.Select"() RETURNS SETOF "Languages.Languages"
+LANGUAGE sql AS $$ SELECT * FROM "Languages.Languages" ORDER BY "LanguageId", "LanguageIdAsTranslatedTo" $$;
+
+-- Stylesheets (002 Enterprise.vb)
+CREATE FUNCTION "Css.Select"("CssId" integer) RETURNS SETOF "Css"
+LANGUAGE sql AS $$ SELECT * FROM "Css" WHERE "CssId" = $1 $$;

@@ -55,4 +55,69 @@ CREATE TABLE "Domains.Users" (
     PRIMARY KEY ("UserId", "DomainId")
 );
 
+CREATE TABLE "Css" (
+    "CssId" serial PRIMARY KEY,
+    "EnterpriseId" integer NOT NULL REFERENCES "Enterprises",
+    "CssName" text NOT NULL,
+    "CssVersion" integer NOT NULL DEFAULT 1,
+    "StyleSheet" text NOT NULL
+);
+
+CREATE TABLE "Languages.Languages" (
+    "LanguageId" text NOT NULL,
+    "LanguageIdAsTranslatedTo" text,
+    "Language" text
+);
+
+CREATE TABLE "DataTypes" (
+    "DataTypeId" integer PRIMARY KEY,
+    "DataType" text NOT NULL
+);
+
+CREATE TABLE "Enterprises.CustomDataTypes" (
+    "CustomDataTypeId" serial PRIMARY KEY,
+    "EnterpriseId" integer NOT NULL REFERENCES "Enterprises",
+    "CustomDataTypeName" text NOT NULL
+);
+
+-- The values of a custom data type, each in one language and culture.
+CREATE TABLE "Enterprises.CustomDataTypes.Values" (
+    "ValueId" integer NOT NULL,
+    "CustomDataTypeId" integer NOT NULL REFERENCES "Enterprises.CustomDataTypes",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "Value" text NOT NULL,
+    PRIMARY KEY ("CustomDataTypeId", "ValueId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Users.CustomFields" (
+    "CustomFieldId" serial PRIMARY KEY,
+    "DomainId" integer NOT NULL REFERENCES "Domains",
+    "Name" text NOT NULL,
+    "IsMandatory" boolean NOT NULL DEFAULT false,
+    "DataTypeId" integer NOT NULL REFERENCES "DataTypes",
+    "CustomDataTypeId" integer REFERENCES "Enterprises.CustomDataTypes",
+    "Lenght" integer NOT NULL DEFAULT 0,
+    "DefaultBitValue" boolean NOT NULL DEFAULT false
+);
+
+CREATE TABLE "Users.CustomFields.Names.Languages" (
+    "CustomFieldId" integer NOT NULL REFERENCES "Users.CustomFields",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "NameTranslated" text NOT NULL,
+    "Description" text,
+    PRIMARY KEY ("CustomFieldId", "LanguageId", "CultureId")
+);
+
+-- A user's value of a custom field: text, or the id of a value of the field's custom data type.
+CREATE TABLE "Users.CustomFields.Values" (
+    "CustomFieldId" integer NOT NULL REFERENCES "Users.CustomFields",
+    "UserId" integer NOT NULL REFERENCES "Users",
+    "Value" text,
+    "CustomValueId" integer,
+    PRIMARY KEY ("CustomFieldId", "UserId")
+);
+
+INSERT INTO "DataTypes" VALUES (1, 'Text'), (2, 'Number'), (3, 'Bit'), (4, 'Date'), (5, 'CustomDataType');
 INSERT INTO "Users.Types" VALUES (1, 'Administrator'), (2, 'SuperModerator'), (3, 'Moderator'), (4, 'Registrered');

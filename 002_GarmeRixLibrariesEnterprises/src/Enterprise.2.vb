@@ -121,7 +121,7 @@ Partial Public Class Enterprise
                     ' would arrive as 0 or False. Title and SubTitle use IIf, which already
                     ' returns Object. Only these columns are checked for DBNull; the rest are
                     ' passed as read.
-                    Dim _Domain As New Domain(dr("EnterpriseId"), dr("DomainId"), If(IsDBNull(dr("DomainsGroupId")), Nothing, CObj(CInt(dr("DomainsGroupId")))), If(IsDBNull(dr("ParentDomainId")), Nothing, CObj(CInt(dr("ParentDomainId")))), If(IsDBNull(dr("ParentDomainsGroupId")), Nothing, CObj(CInt(dr("ParentDomainsGroupId")))), If(IsDBNull(dr("SubDomainId")), Nothing, CObj(CInt(dr("SubDomainId")))), If(IsDBNull(dr("AffiliedOfDomainId")), Nothing, CObj(CInt(dr("AffiliedOfDomainId")))), If(IsDBNull(dr("AllowSubDomains")), Nothing, CObj(CBool(dr("AllowSubDomains")))), If(IsDBNull(dr("AllowAffiliedSubDomains")), Nothing, CObj(CBool(dr("AllowAffiliedSubDomains")))), dr("DefaultLanguageId"), dr("DefaultCultureId"), dr("Url"), dr("Name"), If(IsDBNull(dr("LanguageRedirectEnabled")), Nothing, CObj(CBool(dr("LanguageRedirectEnabled")))), If(IsDBNull(dr("PathLanguageRedirectEnabled")), Nothing, CObj(CBool(dr("PathLanguageRedirectEnabled")))), IIf(IsDBNull(dr("Title")), Nothing, dr("Title")), IIf(IsDBNull(dr("SubTitle")), Nothing, dr("SubTitle")))
+                    Dim _Domain As New Domain(dr("EnterpriseId"), dr("DomainId"), If(IsDBNull(dr("DomainsGroupId")), Nothing, CObj(CInt(dr("DomainsGroupId")))), If(IsDBNull(dr("ParentDomainId")), Nothing, CObj(CInt(dr("ParentDomainId")))), If(IsDBNull(dr("ParentDomainsGroupId")), Nothing, CObj(CInt(dr("ParentDomainsGroupId")))), If(IsDBNull(dr("SubDomainId")), Nothing, CObj(CInt(dr("SubDomainId")))), If(IsDBNull(dr("AffiliedOfDomainId")), Nothing, CObj(CInt(dr("AffiliedOfDomainId")))), If(IsDBNull(dr("AllowSubDomains")), Nothing, CObj(CBool(dr("AllowSubDomains")))), If(IsDBNull(dr("AllowAffiliedSubDomains")), Nothing, CObj(CBool(dr("AllowAffiliedSubDomains")))), dr("DefaultLanguageId"), dr("DefaultCultureId"), dr("Url"), dr("Name"), If(IsDBNull(dr("LanguageRedirectEnabled")), Nothing, CObj(CBool(dr("LanguageRedirectEnabled")))), If(IsDBNull(dr("PathLanguageRedirectEnabled")), Nothing, CObj(CBool(dr("PathLanguageRedirectEnabled")))), _Theme:=If(IsDBNull(dr("Theme")), Nothing, CObj(CBool(dr("Theme")))), _Title:=IIf(IsDBNull(dr("Title")), Nothing, dr("Title")), _SubTitle:=IIf(IsDBNull(dr("SubTitle")), Nothing, dr("SubTitle")))
                     Me.Add(_Domain)
                 Next
 
@@ -144,7 +144,7 @@ Partial Public Class Enterprise
             End Function
 
             Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of Domain) Implements System.Collections.Generic.IEnumerable(Of Domain).GetEnumerator
-
+                Return Me.InnerList.Cast(Of Domain)().GetEnumerator()
             End Function
 
             Public ReadOnly Property Current() As Domain Implements System.Collections.Generic.IEnumerator(Of Domain).Current

@@ -657,6 +657,7 @@ Public Class Email
 
 		' A failed delivery throws from here.
 		SmtpClient.Send(MailMessage)
+		Return True
 
 	End Function
 

@@ -419,15 +419,15 @@ Partial Public Class Enterprise
 
             Me.EnterpriseId = _EnterpriseId
             Me.DomainId = _DomainId
-            Me.DomainsGroupId = _DomainsGroupId
-            Me.ParentDomainId = _ParentDomainId
-            Me.ParentDomainsGroupId = _ParentDomainsGroupId
+            Me.DomainsGroupId = DomainsGroupId
+            Me.ParentDomainId = ParentDomainId
+            Me.ParentDomainsGroupId = ParentDomainsGroupId
             Me.SubDomainId = _SubDomainId
             Me.AffiliedOfDomainId = _AffiliedOfDomainId
             Me.AllowSubDomains = _AllowSubDomains
             Me.AllowAffiliedSubDomains = _AllowAffiliedSubDomains
             Me.DefaultLanguageId = _DefaultLanguageId
-            Me.DefaultCultureId = _DefaultCultureId
+            Me.DefaultCultureId = DefaultCultureId
             Me.Themed = _Theme
             Me.Title = _Title
             Me.SubTitle = _SubTitle
@@ -567,8 +567,9 @@ Partial Public Class Enterprise
             QueryParameters.Add("@UserId" & "|" & UserId & "|" & "System.Data.SqlDbType.Int")
 
             'Exec Ssp :
-            DT = DataProvider.GetDataTable("[Domains.Insert]", Data.CommandType.StoredProcedure, QueryParameters, True)
+            DT = DataProvider.GetDataTable("[Domains.Delete]", Data.CommandType.StoredProcedure, QueryParameters, True)
             Dim hasDG As Boolean = DT.Rows(0).Item("HasDomainsGroup")
+            Return True
 
         End Function
 

@@ -249,7 +249,7 @@ Public Class User
         End Function
 
         Public Function GetEnumerator() As System.Collections.Generic.IEnumerator(Of Domain) Implements System.Collections.Generic.IEnumerable(Of Domain).GetEnumerator
-            Return Nothing
+            Return Me.InnerList.Cast(Of Domain)().GetEnumerator()
         End Function
 
         Public ReadOnly Property Current() As Domain Implements System.Collections.Generic.IEnumerator(Of Domain).Current
