@@ -1,21 +1,13 @@
 #!/usr/bin/env bash
-# Builds every part, the stand-ins and the tests; loads the database into PostgreSQL and starts
-# the SQL Server stand-in; runs the tests under Mono; stops what it started.
-# Ends with the line "N passed, N failed"; exits non-zero on any failure.
+# Builds everything and starts the example site with the tests' seed rows (site/services.sh:
+# PostgreSQL, the SQL Server stand-in, fastcgi-mono-server4 and nginx); runs the tests under
+# Mono; stops what it started. Ends with the line "N passed, N failed"; exits non-zero on any
+# failure.
 set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-dotnet build BackEnd.slnx -nologo -v q || exit 1
-read -r pg_version pg_name _ pg_status _ <<< "$(pg_lsclusters -h | head -n 1)"
-bash Database/load.sh "$PWD/tests/seed.sql" || exit 1
-dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll > /tmp/backend-sqlserver.log 2>&1 &
-server=$!
-stop() {
-    kill "$server" 2>/dev/null
-    [ "$pg_status" = online ] || pg_ctlcluster "$pg_version" "$pg_name" stop
-}
-trap stop EXIT
-for _ in $(seq 100); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.1; done
+trap 'bash site/services.sh stop' EXIT
+bash site/services.sh start "$PWD/tests/seed.sql" || exit 1
 runner=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none | tee /tmp/backend-tests.log
 status=${PIPESTATUS[0]}

@@ -127,3 +127,107 @@ LANGUAGE sql AS $$ SELECT * FROM "Languages.Languages" ORDER BY "LanguageId", "L
 -- Stylesheets (002 Enterprise.vb)
 CREATE FUNCTION "Css.Select"("CssId" integer) RETURNS SETOF "Css"
 LANGUAGE sql AS $$ SELECT * FROM "Css" WHERE "CssId" = $1 $$;
+
+-- Site (002 Domain.vb, Enterprise.8.vb; 004 VirtualProvider.vb). Languages are compared in
+-- upper case and cultures in lower case, so "EN" and "en-us" find "en-US"; a culture of ALL
+-- stands in for any other.
+CREATE TYPE "Pages.Languages.SelectByStrs.Row" AS ("PageId" integer, "PathId" integer, "DomainId" integer, "LanguageId" text, "CultureId" text,
+    "Name" text, "FileName" text, "Code" text, "RedirectTo" text, "RedirectLanguageId" text, "RedirectCultureId" text, "Theme" boolean,
+    "Cached" integer, "Cache" integer, "CacheWithIncludeFiles" integer, "CacheMode" integer);
+
+-- The language version of the page that answers to the file name in the domain's path: the one
+-- in the language asked, else in the domain's default language, and of the culture asked before
+-- ALL.
+CREATE FUNCTION "Pages.Languages.SelectByStrs"("DomainStr" text, "PathStr" text, "PageFileName" text, "LanguageId" text DEFAULT NULL, "CultureId" text DEFAULT NULL)
+RETURNS SETOF "Pages.Languages.SelectByStrs.Row"
+LANGUAGE sql AS $$
+    SELECT p."PageId", p."PathId", p."DomainId", l."LanguageId", l."CultureId", l."Name", l."FileName", coalesce(l."Code", ''), l."RedirectTo",
+        l."RedirectLanguageId", l."RedirectCultureId", p."Theme", p."Cached", p."Cache", p."CacheWithIncludeFiles", p."CacheMode"
+    FROM "Domains" d
+    JOIN "Paths" pa ON pa."DomainId" = d."DomainId" AND pa."PathStr" = $2
+    JOIN "Pages" p ON p."PathId" = pa."PathId"
+    JOIN "Pages.Languages" l ON l."PageId" = p."PageId"
+    WHERE d."Url" = $1 AND (lower(p."FileName") = lower($3)
+        OR EXISTS (SELECT FROM "Pages.Languages" o WHERE o."PageId" = p."PageId" AND lower(o."FileName") = lower($3)))
+        AND (l."LanguageId" = upper($4) OR l."LanguageId" = d."DefaultLanguageId")
+        AND (lower(l."CultureId") = lower($5) OR l."CultureId" = 'ALL')
+    ORDER BY l."LanguageId" = upper($4) DESC, l."CultureId" = 'ALL'
+    LIMIT 1
+$$;
+
+CREATE FUNCTION "Paths.Languages.SelectCss"("DomainId" integer, "PathId" integer, "LanguageId" text, "CultureId" text)
+RETURNS TABLE ("CssId" integer)
+LANGUAGE sql AS $$
+    SELECT coalesce(v."CssId", 0) FROM "Paths.Languages.View" v
+    WHERE v."DomainId" = $1 AND v."PathId" = $2 AND v."LanguageId" = upper($3) AND (lower(v."CultureId") = lower($4) OR v."CultureId" = 'ALL')
+    ORDER BY v."CultureOrder", v."CultureId"
+$$;
+
+CREATE TYPE "Paths.SelectThemeLanguage.Row" AS ("LanguageId" text, "CultureId" text, "Code" text, "Title" text, "SubTitle" text);
+
+-- The theme of the path in the language asked, else in the domain's default language.
+CREATE FUNCTION "Paths.SelectThemeLanguage"("DomainId" integer, "PathId" integer, "LanguageId" text, "CultureId" text)
+RETURNS SETOF "Paths.SelectThemeLanguage.Row"
+LANGUAGE sql AS $$
+    SELECT t."LanguageId", t."CultureId", t."Code", d."Title", d."SubTitle"
+    FROM "Paths" p JOIN "Domains" d ON d."DomainId" = p."DomainId" JOIN "Themes.Languages" t ON t."ThemeId" = p."ThemeId"
+    WHERE p."DomainId" = $1 AND p."PathId" = $2 AND (t."LanguageId" = upper($3) OR t."LanguageId" = d."DefaultLanguageId")
+        AND (lower(t."CultureId") = lower($4) OR t."CultureId" = 'ALL')
+    ORDER BY t."LanguageId" = upper($3) DESC, t."CultureId" = 'ALL'
+    LIMIT 1
+$$;
+
+-- The pages of the path, or of the path and the paths below it, that have a file in the
+-- language asked (culture asked before ALL), with their link and classification.
+CREATE FUNCTION "Pages.ForPath"("DomainId" integer, "PathId" integer, "LanguageId" text, "CultureId" text, "SubItems" boolean)
+RETURNS TABLE ("Link" text, "Name" text, "Classification" text, "Code" text, "OrderInt" integer, "CreationDate" timestamp)
+LANGUAGE sql AS $$
+    WITH RECURSIVE "Below" AS (
+        SELECT pa."PathId" FROM "Paths" pa WHERE pa."PathId" = $2 AND pa."DomainId" = $1
+        UNION SELECT c."PathId" FROM "Paths" c JOIN "Below" b ON c."ParentPathId" = b."PathId" WHERE $5
+    )
+    SELECT DISTINCT ON (p."PageId") d."Url" || pa."PathStr" || l."FileName", l."Name", c."Classification", coalesce(l."Code", ''), p."OrderInt", p."CreationDate"
+    FROM "Pages" p
+    JOIN "Below" b ON b."PathId" = p."PathId"
+    JOIN "Paths" pa ON pa."PathId" = p."PathId"
+    JOIN "Domains" d ON d."DomainId" = p."DomainId"
+    JOIN "Pages.Languages" l ON l."PageId" = p."PageId" AND l."LanguageId" = upper($3) AND (lower(l."CultureId") = lower($4) OR l."CultureId" = 'ALL')
+    LEFT JOIN "Classifications" c ON c."ClassificationId" = p."ClassificationId"
+    WHERE l."FileName" IS NOT NULL
+    ORDER BY p."PageId", l."CultureId" = 'ALL'
+$$;
+
+-- Menu entries in the order asked: c by classification, d newest first, otherwise by OrderInt.
+-- MaxItems 0 gives all.
+CREATE FUNCTION "Pages.SelectForMenu"("DomainId" integer, "PathId" integer, "LanguageId" text, "CultureId" text, "GetPages" boolean, "GetPosts" boolean,
+    "SubItems" boolean, "MaxItems" integer, "Order" text, "Order2" text)
+RETURNS TABLE ("Link" text, "Name" text, "Classification" text)
+LANGUAGE sql AS $$
+    SELECT f."Link", f."Name", f."Classification" FROM "Pages.ForPath"($1, $2, $3, $4, $7) f
+    WHERE $5
+    ORDER BY CASE WHEN $9 = 'c' THEN f."Classification" END NULLS LAST, CASE WHEN $9 = 'd' OR $10 = 'd' THEN f."CreationDate" END DESC, f."OrderInt", f."Name"
+    LIMIT nullif($8, 0)
+$$;
+
+CREATE FUNCTION "Pages.SelectForControlLastPages"("DomainId" integer, "PathId" integer, "LanguageId" text, "CultureId" text, "GetPages" boolean,
+    "GetPosts" boolean, "SubItems" boolean, "MaxItems" integer)
+RETURNS TABLE ("Link" text, "Name" text, "Code" text)
+LANGUAGE sql AS $$
+    SELECT f."Link", f."Name", f."Code" FROM "Pages.ForPath"($1, $2, $3, $4, $7) f
+    WHERE $5
+    ORDER BY f."CreationDate" DESC, f."OrderInt" DESC
+    LIMIT $8
+$$;
+
+CREATE FUNCTION "Forums.SelectPathsLanguages"("ForumId" integer) RETURNS SETOF "Paths.Languages.View"
+LANGUAGE sql AS $$ SELECT * FROM "Paths.Languages.View" v WHERE v."ForumId" = $1 ORDER BY v."PathId", v."LanguageId", v."CultureOrder" $$;
+
+CREATE FUNCTION "Forums.SelectPathsLanguagesPerDomain"("DomainId" integer) RETURNS SETOF "Paths.Languages.View"
+LANGUAGE sql AS $$ SELECT * FROM "Paths.Languages.View" v WHERE v."DomainId" = $1 ORDER BY v."PathId", v."LanguageId", v."CultureOrder" $$;
+
+CREATE FUNCTION "Forums.SelectPathsLanguagesPerDomainMinusPathsPerForum"("DomainId" integer, "ForumId" integer) RETURNS SETOF "Paths.Languages.View"
+LANGUAGE sql AS $$
+    SELECT * FROM "Paths.Languages.View" v
+    WHERE v."DomainId" = $1 AND v."PathId" NOT IN (SELECT fp."PathId" FROM "Forums.Paths" fp WHERE fp."ForumId" = $2)
+    ORDER BY v."PathId", v."LanguageId", v."CultureOrder"
+$$;

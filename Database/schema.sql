@@ -119,5 +119,101 @@ CREATE TABLE "Users.CustomFields.Values" (
     PRIMARY KEY ("CustomFieldId", "UserId")
 );
 
+-- Site: themes, paths, pages and their language versions, and the forums of paths.
+CREATE TABLE "Themes" (
+    "ThemeId" serial PRIMARY KEY,
+    "DomainId" integer NOT NULL REFERENCES "Domains",
+    "Theme" text NOT NULL
+);
+
+-- A theme's page in one language and culture; the page goes between <!--GarmeRix:BodyStart-->
+-- and <!--GarmeRix:BodyEnd-->, and [Domain.Title] and [Domain.SubTitle] are filled.
+CREATE TABLE "Themes.Languages" (
+    "ThemeId" integer NOT NULL REFERENCES "Themes",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "Code" text NOT NULL,
+    PRIMARY KEY ("ThemeId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Paths" (
+    "PathId" serial PRIMARY KEY,
+    "DomainId" integer NOT NULL REFERENCES "Domains",
+    "ParentPathId" integer REFERENCES "Paths",
+    "Name" text NOT NULL,
+    "ThemeId" integer REFERENCES "Themes",
+    "PathStr" text NOT NULL,
+    UNIQUE ("DomainId", "PathStr")
+);
+
+CREATE TABLE "Paths.Languages" (
+    "PathId" integer NOT NULL REFERENCES "Paths",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "CultureOrder" integer NOT NULL DEFAULT 0,
+    "NameTranslated" text NOT NULL,
+    "Path" text NOT NULL,
+    "CssId" integer REFERENCES "Css",
+    PRIMARY KEY ("PathId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Classifications" (
+    "ClassificationId" serial PRIMARY KEY,
+    "Classification" text NOT NULL
+);
+
+-- A page answers to its FileName and to the file name of any of its language versions. A
+-- NULL Theme serves the page without its path's theme.
+CREATE TABLE "Pages" (
+    "PageId" serial PRIMARY KEY,
+    "DomainId" integer NOT NULL REFERENCES "Domains",
+    "PathId" integer NOT NULL REFERENCES "Paths",
+    "ParentPageId" integer REFERENCES "Pages",
+    "ClassificationId" integer REFERENCES "Classifications",
+    "FileName" text NOT NULL,
+    "Theme" boolean,
+    "OrderInt" integer NOT NULL DEFAULT 0,
+    "CreationDate" timestamp NOT NULL DEFAULT localtimestamp,
+    "Cached" integer,
+    "Cache" integer,
+    "CacheWithIncludeFiles" integer,
+    "CacheMode" integer
+);
+
+-- A page in one language and culture. A NULL FileName with a RedirectTo is a pure redirect.
+CREATE TABLE "Pages.Languages" (
+    "PageId" integer NOT NULL REFERENCES "Pages",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "Name" text NOT NULL,
+    "FileName" text,
+    "Code" text,
+    "RedirectTo" text,
+    "RedirectLanguageId" text,
+    "RedirectCultureId" text,
+    PRIMARY KEY ("PageId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Forums" (
+    "ForumId" serial PRIMARY KEY,
+    "DomainId" integer NOT NULL REFERENCES "Domains",
+    "Name" text NOT NULL
+);
+
+CREATE TABLE "Forums.Paths" (
+    "ForumId" integer NOT NULL REFERENCES "Forums",
+    "PathId" integer NOT NULL REFERENCES "Paths",
+    PRIMARY KEY ("ForumId", "PathId")
+);
+
+-- Every path in every language, with the forum it belongs to, if any.
+CREATE VIEW "Paths.Languages.View" AS
+SELECT p."DomainId", p."PathId", p."ParentPathId", p."Name", p."ThemeId", l."LanguageId", l."CultureId", l."CultureOrder", l."NameTranslated",
+    l."Path", l."CssId", coalesce(f."Name", '') AS "ForumName", fp."ForumId"
+FROM "Paths" p
+JOIN "Paths.Languages" l ON l."PathId" = p."PathId"
+LEFT JOIN "Forums.Paths" fp ON fp."PathId" = p."PathId"
+LEFT JOIN "Forums" f ON f."ForumId" = fp."ForumId";
+
 INSERT INTO "DataTypes" VALUES (1, 'Text'), (2, 'Number'), (3, 'Bit'), (4, 'Date'), (5, 'CustomDataType');
 INSERT INTO "Users.Types" VALUES (1, 'Administrator'), (2, 'SuperModerator'), (3, 'Moderator'), (4, 'Registrered');

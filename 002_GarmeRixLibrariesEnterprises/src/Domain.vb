@@ -169,10 +169,8 @@ Partial Public Class Enterprise
                                 DomainId = CType(tableDT.Rows(0).Item("DomainId"), Integer)
                             End If
 
-                            ' The theme lookup and every FullCode assignment in this branch
-                            ' happen only when the row has a non-null RedirectTo. Otherwise
-                            ' FullCode keeps whatever value it already had when AddCss runs.
-                            If tableDT.Columns.Contains("RedirectTo") AndAlso Not IsDBNull(tableDT.Rows(0).Item("RedirectTo")) Then
+                            ' Every stored page, with or without RedirectTo, is wrapped in
+                            ' its theme when it has one before AddCss runs.
                                 If tableDT.Columns.Contains("Theme") Then
                                     If IsDBNull(tableDT.Rows(0).Item("Theme")) Then
                                         FullCode = Code
@@ -197,8 +195,6 @@ Partial Public Class Enterprise
                                 Else
                                     FullCode = Code
                                 End If
-
-                            End If
 
                             Dim Render As New [Page].Render
                             ' AddCss receives the constructor's LanguageId and CultureId

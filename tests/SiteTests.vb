@@ -1,0 +1,106 @@
+Imports System.IO
+Imports System.Net
+Imports GarmeRix.Libraries
+Imports GarmeRix.Libraries.Enterprises
+
+''' <summary>
+''' 004 and the site: requests to the example site started by site/services.sh (domain
+''' localhost, data in site/example.sql), and the path and theme classes it rests on.
+''' </summary>
+Public Class SiteTests
+    Inherits WebTest
+
+    Private Const Site As String = "http://localhost:18080/"
+
+    Private Shared Function Fetch(ByVal Page As String, Optional ByVal Language As String = "en-US,en;q=0.8") As HttpWebResponse
+        Dim Request As HttpWebRequest = CType(WebRequest.Create(Site & Page), HttpWebRequest)
+        Request.Headers.Add("Accept-Language", Language)
+        Request.AllowAutoRedirect = False
+        Return CType(Request.GetResponse(), HttpWebResponse)
+    End Function
+
+    Private Shared Function Text(ByVal Page As String, Optional ByVal Language As String = "en-US,en;q=0.8") As String
+        Using Response As HttpWebResponse = Fetch(Page, Language), Reader As New StreamReader(Response.GetResponseStream())
+            Return Reader.ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StoredPageIsServedInItsThemeWithItsPathsStylesheets()
+        Dim English As String = Text("Default.html")
+        Assert.StartsWith("<html><head><!-- Head Css Auto-->", English)
+        Assert.Contains("<link rel=""stylesheet"" href=""/path.css&cssid=50""", English)
+        Assert.Contains("<link rel=""stylesheet"" href=""/path.css&cssid=51""", English)
+        Assert.DoesNotContain("/old.css", English)
+        Assert.Contains("<title>Example site</title></head><body><h1>Example site</h1><h2>Pages served from the database</h2>", English)
+        Assert.Contains("<h3>Welcome to the example site</h3><!--GarmeRix:BodyEnd--><p>Example footer</p>", English)
+        Dim Spanish As String = Text("Default.html", "es-ES")
+        Assert.Contains("<h3>Bienvenido al sitio de ejemplo</h3><!--GarmeRix:BodyEnd--><p>Pie de página</p>", Spanish)
+        Assert.DoesNotContain("cssid=51", Spanish)
+    End Sub
+
+    <Fact>
+    Public Sub PageRedirectingToItsOwnFileIsRenderedWithMenuAndLastPages()
+        Dim News As String = Text("news.html")
+        Assert.Contains("<h3>News</h3><div style='font-weight:bold'>Company</div><div style='padding-left:20px;'><a href='http://localhost/about.html'>About us</a></div>" &
+                        "<div style='font-weight:bold'>General</div><div style='padding-left:20px;'><a href='http://localhost/Default.html'>Home</a></div>" &
+                        "<div style='padding-left:20px;'><a href='http://localhost/news.html'>News</a></div><div style=''><a href='http://localhost/docs/guide.html'>Guide</a></div>", News)
+        Assert.Contains("<h3>Latest</h3><a href='http://localhost/about.html'>About us</a><hr/><p>About the example</p><br/><br/>" &
+                        "<a href='http://localhost/Default.html'>Home</a><hr/><h3>Welcome to the example site</h3><br/><br/><!--GarmeRix:Ctrls:LastPages:Items:End-->", News)
+        Assert.DoesNotContain("<GarmeRix:Menu", News)
+    End Sub
+
+    <Fact>
+    Public Sub RedirectsAndAResponseEndedForAnotherCulture()
+        Using Old As HttpWebResponse = Fetch("old.html")
+            Assert.Equal(HttpStatusCode.Found, Old.StatusCode)
+            Assert.Equal("http://localhost/", Old.Headers("Location"))
+        End Using
+        Using Spanish As HttpWebResponse = Fetch("acerca.html")
+            Assert.Equal(HttpStatusCode.Found, Spanish.StatusCode)
+            Assert.Equal("http://localhost/about.html", Spanish.Headers("Location"))
+        End Using
+        Assert.Equal("<h2><br/>:CASO 1</h2> FIN", Text("mexico.html"))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownPageGivesTheNoticeForItsDomain()
+        Dim Missing As String = Text("docs/missing.html")
+        Assert.Contains("url=http://localhost/'", Missing)
+        Assert.Contains("Page not exists, redirecting to domain default", Missing)
+        Assert.Contains("PathSt: /docs/<br/>Page: missing.html", Missing)
+    End Sub
+
+    <Fact>
+    Public Sub StylesheetIsServedByItsLink()
+        Assert.Equal("body { font-family: sans-serif; margin: 2em; }", Text("path.css&cssid=50"))
+    End Sub
+
+    <Fact>
+    Public Sub GetHTMLSourceRemovesTabsAndLineFeedsAndGivesASpaceWhenUnreachable()
+        Dim Utility As New VirtualProvider.DBUtility
+        Assert.Equal("h1 {color: navy;}", Utility.GetHTMLSource(Site & "path.css&cssid=51"))
+        Assert.Equal(" ", Utility.GetHTMLSource("http://localhost:1/Default.html", 2000))
+    End Sub
+
+    <Fact>
+    Public Sub PathLanguagesForAForumADomainAndADomainLessAForum()
+        Dim Forum As New Enterprise.Domain.Paths.Languages(50)
+        Assert.Equal("/forum/", Assert.Single(Forum.Cast(Of Enterprise.Domain.Path.Language)).Path)
+        Dim Domain As New Enterprise.Domain.Paths.Languages(50, "")
+        Assert.Equal(5, Domain.Count)
+        Assert.Equal("Example forum", Domain(4).ForumName)
+        Assert.Equal(51, Domain(1).CssId)
+        Dim Others As New Enterprise.Domain.Paths.Languages(50, 50)
+        Assert.Equal(4, Others.Count)
+        Assert.DoesNotContain(Others.Cast(Of Enterprise.Domain.Path.Language), Function(P) P.PathId = 52)
+    End Sub
+
+    <Fact>
+    Public Sub ThemeLanguageFillsItsPlaceholders()
+        Dim Theme As New Enterprise.Domain.Theme.Language(50, 50, "ES", "es-es")
+        Assert.Equal("ES", Theme.LanguageId)
+        Assert.Equal("ALL", Theme.CultureId)
+        Assert.Contains("<title>Example site</title></head><body><h1>Example site</h1><h2>Pages served from the database</h2>", Theme.Code)
+    End Sub
+End Class
