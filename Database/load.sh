@@ -7,10 +7,10 @@ cluster=$(pg_lsclusters -h | head -n 1)
 [ -n "$cluster" ] || { echo "no PostgreSQL cluster" >&2; exit 1; }
 read -r version name port status _ <<< "$cluster"
 [ "$status" = online ] || pg_ctlcluster "$version" "$name" start
-psql_() { su postgres -c "psql -v ON_ERROR_STOP=1 -q $*"; }
+psql_() { su postgres -c "PGOPTIONS=-cclient_min_messages=warning psql -v ON_ERROR_STOP=1 -q $*"; }
 psql_ "-c \"DROP DATABASE IF EXISTS garmerix WITH (FORCE)\""
 psql_ "-c \"DO \\\$\\\$ BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'garmerix') THEN CREATE ROLE garmerix LOGIN PASSWORD 'garmerix'; END IF; END \\\$\\\$\""
 psql_ "-c \"CREATE DATABASE garmerix OWNER garmerix ENCODING 'UTF8' LC_COLLATE 'C' LC_CTYPE 'C' TEMPLATE template0\""
 for f in schema.sql procedures.sql "$@"; do
-    PGPASSWORD=garmerix psql -v ON_ERROR_STOP=1 -q -o /dev/null -h 127.0.0.1 -U garmerix -d garmerix -f "$f"
+    PGOPTIONS=-cclient_min_messages=warning PGPASSWORD=garmerix psql -v ON_ERROR_STOP=1 -q -o /dev/null -h 127.0.0.1 -U garmerix -d garmerix -f "$f"
 done

@@ -194,10 +194,31 @@ CREATE TABLE "Pages.Languages" (
     PRIMARY KEY ("PageId", "LanguageId", "CultureId")
 );
 
+-- A forum and its texts in the domain's default language; Forums.Languages holds them per
+-- language and culture.
 CREATE TABLE "Forums" (
     "ForumId" serial PRIMARY KEY,
     "DomainId" integer NOT NULL REFERENCES "Domains",
-    "Name" text NOT NULL
+    "Name" text NOT NULL,
+    "ShowCategoriesOnlyForBrowserOrSpecificLanguage" boolean,
+    "ShowCategoriesOnlyForBrowserOrSpecificLanguageCulture" boolean,
+    "LogoUrl" text NOT NULL DEFAULT '',
+    "Description" text NOT NULL DEFAULT '',
+    "MetaTitle" text NOT NULL DEFAULT '',
+    "MetaDescription" text NOT NULL DEFAULT '',
+    "MetaKeywords" text NOT NULL DEFAULT ''
+);
+
+CREATE TABLE "Forums.Languages" (
+    "ForumId" integer NOT NULL REFERENCES "Forums",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "LogoUrl" text NOT NULL DEFAULT '',
+    "Description" text NOT NULL DEFAULT '',
+    "MetaTitle" text NOT NULL DEFAULT '',
+    "MetaDescription" text NOT NULL DEFAULT '',
+    "MetaKeywords" text NOT NULL DEFAULT '',
+    PRIMARY KEY ("ForumId", "LanguageId", "CultureId")
 );
 
 CREATE TABLE "Forums.Paths" (
@@ -214,6 +235,131 @@ FROM "Paths" p
 JOIN "Paths.Languages" l ON l."PathId" = p."PathId"
 LEFT JOIN "Forums.Paths" fp ON fp."PathId" = p."PathId"
 LEFT JOIN "Forums" f ON f."ForumId" = fp."ForumId";
+
+-- Forum categories, their languages, moderators (for every language when LanguageId is NULL)
+-- and the user types that may write in them.
+CREATE TABLE "Forums.Categories" (
+    "CategoryId" serial PRIMARY KEY,
+    "ForumId" integer NOT NULL REFERENCES "Forums",
+    "ParentCategoryId" integer REFERENCES "Forums.Categories",
+    "Name" text NOT NULL,
+    "Description" text,
+    "OrderInt" integer,
+    "Sort" text NOT NULL DEFAULT '',
+    "PictureUrl" text NOT NULL DEFAULT '',
+    "MetaTitle" text NOT NULL DEFAULT '',
+    "MetaDescription" text NOT NULL DEFAULT '',
+    "MetaKeywords" text NOT NULL DEFAULT '',
+    "AllowAnonymousPosts" boolean NOT NULL DEFAULT false,
+    "AllowAnonymousThreads" boolean NOT NULL DEFAULT false,
+    "UseVirtualUrls" boolean NOT NULL DEFAULT false
+);
+
+CREATE TABLE "Forums.Categories.Languages" (
+    "CategoryId" integer NOT NULL REFERENCES "Forums.Categories",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "NameTranslated" text NOT NULL,
+    "DescriptionTranslated" text NOT NULL DEFAULT '',
+    "OrderInt" integer NOT NULL DEFAULT 0,
+    "MetaTitle" text,
+    "MetaDescription" text,
+    "MetaKeywords" text,
+    PRIMARY KEY ("CategoryId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Forums.Categories.Moderators" (
+    "CategoryId" integer NOT NULL REFERENCES "Forums.Categories",
+    "UserId" integer NOT NULL REFERENCES "Users",
+    "LanguageId" text
+);
+
+CREATE TABLE "Forums.Categories.WriteUserTypes" (
+    "CategoryId" integer NOT NULL REFERENCES "Forums.Categories",
+    "UserTypeId" integer NOT NULL REFERENCES "Users.Types",
+    "LanguageId" text
+);
+
+-- Threads, their titles per language and culture, posts (each in one language and culture)
+-- and ratings.
+CREATE TABLE "Forums.Threads" (
+    "ThreadId" serial PRIMARY KEY,
+    "CategoryId" integer NOT NULL REFERENCES "Forums.Categories",
+    "CreatorId" integer REFERENCES "Users",
+    "Views" integer NOT NULL DEFAULT 0,
+    "MovedToCategoryId" integer NOT NULL DEFAULT 0,
+    "MovedToThreadId" integer NOT NULL DEFAULT 0,
+    "DateCreated" timestamp NOT NULL DEFAULT localtimestamp
+);
+
+CREATE TABLE "Forums.Threads.Languages" (
+    "ThreadId" integer NOT NULL REFERENCES "Forums.Threads",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "Thread" text,
+    "MetaKeywords" text NOT NULL DEFAULT '',
+    "Views" integer NOT NULL DEFAULT 0,
+    "DateCreated" timestamp NOT NULL DEFAULT localtimestamp,
+    PRIMARY KEY ("ThreadId", "LanguageId", "CultureId")
+);
+
+CREATE TABLE "Forums.Posts" (
+    "PostId" serial PRIMARY KEY,
+    "ThreadId" integer NOT NULL REFERENCES "Forums.Threads",
+    "LanguageId" text NOT NULL,
+    "CultureId" text NOT NULL DEFAULT 'ALL',
+    "CreatorId" integer REFERENCES "Users",
+    "Post" text NOT NULL,
+    "DateCreated" timestamp NOT NULL DEFAULT localtimestamp,
+    "DateLastUpdate" timestamp NOT NULL DEFAULT localtimestamp,
+    "IP" text,
+    "PostIdToReply" integer REFERENCES "Forums.Posts"
+);
+
+CREATE TABLE "Forums.Threads.Ratings" (
+    "ThreadId" integer NOT NULL REFERENCES "Forums.Threads",
+    "Score" integer NOT NULL CHECK ("Score" BETWEEN 1 AND 5),
+    "IP" text NOT NULL,
+    "UserId" integer REFERENCES "Users",
+    "DateScored" timestamp NOT NULL DEFAULT localtimestamp
+);
+
+-- Forum members: their type in each forum and their profile.
+CREATE TABLE "Forums.Users" (
+    "ForumId" integer NOT NULL REFERENCES "Forums",
+    "UserId" integer NOT NULL REFERENCES "Users",
+    "UserTypeId" integer NOT NULL REFERENCES "Users.Types",
+    PRIMARY KEY ("ForumId", "UserId")
+);
+
+CREATE TABLE "Users.Profiles" (
+    "UserId" integer PRIMARY KEY REFERENCES "Users",
+    "DefaultLanguageId" text NOT NULL DEFAULT 'EN',
+    "DefaultCultureId" text NOT NULL DEFAULT 'ALL',
+    "RegistreredDateTime" timestamp NOT NULL DEFAULT localtimestamp,
+    "GMT" integer NOT NULL DEFAULT 0,
+    "Privacy" integer NOT NULL DEFAULT 0,
+    "IM_Yahoo" text NOT NULL DEFAULT '',
+    "IM_ICQ" text NOT NULL DEFAULT '',
+    "IM_AOL" text NOT NULL DEFAULT '',
+    "IM_MSN" text NOT NULL DEFAULT '',
+    "IM_Skype" text NOT NULL DEFAULT '',
+    "IM_Other" text NOT NULL DEFAULT '',
+    "CustomUserTitle" text NOT NULL DEFAULT '',
+    "Location" text NOT NULL DEFAULT '',
+    "Occupation" text NOT NULL DEFAULT '',
+    "Hobbies" text NOT NULL DEFAULT '',
+    "HomepageUrl" text NOT NULL DEFAULT '',
+    "AvatarPictureUrl" text NOT NULL DEFAULT '',
+    "ProfilePictureUrl" text NOT NULL DEFAULT '',
+    "Signature" text NOT NULL DEFAULT '',
+    "EnableInvisibleMode" boolean NOT NULL DEFAULT false,
+    "AutomaticThreadSubscription" boolean NOT NULL DEFAULT false,
+    "AllowMembersSendMeEmail" boolean NOT NULL DEFAULT false,
+    "AllowMembersSendMePM" boolean NOT NULL DEFAULT true,
+    "ReceiveNotificationsOfNewPM" boolean NOT NULL DEFAULT true,
+    "ShowPopUpOfNewPM" boolean NOT NULL DEFAULT false
+);
 
 INSERT INTO "DataTypes" VALUES (1, 'Text'), (2, 'Number'), (3, 'Bit'), (4, 'Date'), (5, 'CustomDataType');
 INSERT INTO "Users.Types" VALUES (1, 'Administrator'), (2, 'SuperModerator'), (3, 'Moderator'), (4, 'Registrered');

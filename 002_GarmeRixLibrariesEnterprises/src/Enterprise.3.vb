@@ -147,7 +147,7 @@ Partial Public Class Enterprise
                     Me.DomainId = DT.Rows(0)("DomainId")
                     Me.ForumId = DT.Rows(0)("ForumId")
                     Me.CategoryId = DT.Rows(0)("CategoryId")
-                    Me.ParentCategoryId = IIf(IsDBNull(DT.Rows(0)("ParentCategoryId")), Nothing, CInt(DT.Rows(0)("ParentCategoryId")))
+                    Me.ParentCategoryId = If(IsDBNull(DT.Rows(0)("ParentCategoryId")), Nothing, CInt(DT.Rows(0)("ParentCategoryId")))
                     Me.Name = DT.Rows(0)("Name")
                     ' A null description becomes Nothing.
                     Me.Description = IIf(IsDBNull(DT.Rows(0)("Description")), Nothing, DT.Rows(0)("Description"))
@@ -484,7 +484,7 @@ Partial Public Class Enterprise
                             ' IP is the only column mapped from DBNull to Nothing. Every other
                             ' column must be non-null for the conversions in this call to
                             ' succeed.
-                            LP = New Thread.Language.LastPost(DR("DomainId"), DR("ForumId"), DR("CategoryId"), DR("ThreadId"), DR("Thread"), DR("PostLanguageId"), DR("PostCultureId"), DR("PostId"), DR("Post"), DR("PostDateCreated"), DR("PostDateLastUpdate"), PostCreatorUsername, PostCreatorId, DR("PostsNr"), DR("Views"), DR("PostsNrPerLangCult"), DR("ViewsPerLangCult"), IIf(IsDBNull(DR("IP")), Nothing, DR("IP")), DR("UseVirtualUrls"))
+                            LP = New Thread.Language.LastPost(DR("DomainId"), DR("ForumId"), DR("CategoryId"), DR("ThreadId"), DR("Thread"), DR("PostLanguageId"), DR("PostCultureId"), DR("PostId"), DR("Post"), DR("PostDateCreated"), DR("PostDateLastUpdate"), PostCreatorUsername, PostCreatorId, DR("PostsNrPerLangCult"), DR("PostsNr"), DR("ViewsPerLangCult"), DR("Views"), IIf(IsDBNull(DR("IP")), Nothing, DR("IP")), DR("UseVirtualUrls"))
                             Add(LP)
                         Next
 

@@ -134,7 +134,7 @@ Partial Public Class Enterprise
                             If Not IsDBNull(ModeratorsRow("WritePermissionsPerLanguageUserTypesIds")) Then
 
                                 For AuxInt = 0 To CInt(ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(",")).Count - 1)
-                                    HaveWritePermissionsPerLanguageUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(","))(AuxInt)))
+                                    HaveWritePermissionsPerLanguageUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsPerLanguageUserTypes").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(","))(AuxInt)))
                                 Next
 
                             End If

@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server: one client connection. Prelogin (no encryption), login, transaction
 ' begin, commit and rollback, and RPC calls by procedure name. "[Users.Select]" with @UserId runs
 ' SELECT * FROM "Users.Select"("UserId" => value) in PostgreSQL; parameters left out take the
-' function's defaults. The rows go back as a TDS result set, a void function's call as none, and
+' function's defaults, and a name too long for PostgreSQL names a function in the schema before
+' its last dot. The rows go back as a TDS result set, a void function's call as none, and
 ' a database error as an ERROR token.
 Imports System.Net.Sockets
 Imports Npgsql
@@ -166,7 +167,10 @@ Public Class TdsSession
                 Command.Parameters.Add(Parameter)
                 Arguments.Add(Quoted(ParameterName) & " => @" & Parameter.ParameterName)
             End While
-            Command.CommandText = "SELECT * FROM " & Quoted(Name) & "(" & String.Join(", ", Arguments) & ")"
+            ' A name longer than PostgreSQL's 63-byte names is split at its last dot into schema and function.
+            Dim Target As String = Quoted(Name)
+            If Encoding.UTF8.GetByteCount(Name) > 63 Then Target = Quoted(Name.Substring(0, Name.LastIndexOf("."c))) & "." & Quoted(Name.Substring(Name.LastIndexOf("."c) + 1))
+            Command.CommandText = "SELECT * FROM " & Target & "(" & String.Join(", ", Arguments) & ")"
             Dim Response As New MemoryStream
             Using Reader As NpgsqlDataReader = Command.ExecuteReader()
                 If Not (Reader.FieldCount = 1 AndAlso Reader.GetDataTypeName(0) = "void") Then WriteResultSet(New BinaryWriter(Response), Reader)
