@@ -820,9 +820,9 @@ Partial Public Class Enterprise
                                                                                         CType(dr.Item("MetaKeywords"), String), _
                                                                                         CType(dr.Item("LanguageId"), String), _
                                                                                         CType(dr.Item("CultureId"), String), _
-                                                                                        CType(IIf(IsDBNull(dr.Item("CreatorId")), _
+                                                                                        CType(If(IsDBNull(dr.Item("CreatorId")), _
                                                                                         Nothing, CType(dr.Item("CreatorId"), Integer)), Nullable(Of Integer)), _
-                                                                                        CType(IIf(IsDBNull(dr.Item("Creator")), _
+                                                                                        CType(If(IsDBNull(dr.Item("Creator")), _
                                                                                         Nothing, CType(dr.Item("Creator"), String)), String), _
                                                                                         CType(dr.Item("PostId"), Integer), _
                                                                                         CType(dr.Item("Post"), String), _
@@ -830,7 +830,7 @@ Partial Public Class Enterprise
                                                                                         CType(dr.Item("DateCreated"), Date), _
                                                                                         CType(IIf(IsDBNull(dr.Item("IP")), Nothing, dr.Item("IP")), String), _
                                                                                         9, _
-                                                                                        CType(IIf(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
+                                                                                        CType(If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
                                 Me.Add(Post)
                             Next
 
@@ -891,7 +891,7 @@ Partial Public Class Enterprise
                                                                                        CType(dr.Item("DateCreated"), Date), _
                                                                                        CType(IIf(IsDBNull(dr.Item("IP")), Nothing, dr.Item("IP")), String), _
                                                                                        0, _
-                                                                                       CType(IIf(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
+                                                                                       CType(If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
                                 Me.Add(Post)
                             Next
                         End Sub
