@@ -25,7 +25,8 @@ INSERT INTO "Pages" ("PageId", "DomainId", "PathId", "ClassificationId", "FileNa
     (52, 50, 50, NULL, 'old.html', NULL, 3, '2025-01-01'),
     (53, 50, 50, 51, 'about.html', true, 4, '2026-02-01'),
     (54, 50, 50, NULL, 'mexico.html', true, 5, '2025-01-01'),
-    (55, 50, 51, NULL, 'guide.html', true, 1, '2025-06-01');
+    (55, 50, 51, NULL, 'guide.html', true, 1, '2025-06-01'),
+    (56, 50, 52, NULL, 'default.aspx', NULL, 1, '2025-06-01');
 INSERT INTO "Pages.Languages" ("PageId", "LanguageId", "CultureId", "Name", "FileName", "Code", "RedirectTo", "RedirectLanguageId", "RedirectCultureId") VALUES
     (50, 'EN', 'ALL', 'Home', 'Default.html', '<h3>Welcome to the example site</h3>', NULL, NULL, NULL),
     (50, 'ES', 'ALL', 'Inicio', 'Default.html', '<h3>Bienvenido al sitio de ejemplo</h3>', NULL, NULL, NULL),
@@ -34,6 +35,7 @@ INSERT INTO "Pages.Languages" ("PageId", "LanguageId", "CultureId", "Name", "Fil
     (53, 'EN', 'ALL', 'About us', 'about.html', '<p>About the example</p>', 'localhost/about.html', 'EN', 'ALL'),
     (53, 'ES', 'ALL', 'Acerca de', 'acerca.html', '<p>Acerca del ejemplo</p>', 'localhost/acerca.html', 'ES', 'ALL'),
     (54, 'EN', 'ALL', 'Mexico', 'mexico.html', '<p>Mexico</p>', 'localhost/mexico.html', 'ES', 'MX'),
-    (55, 'EN', 'ALL', 'Guide', 'guide.html', '<p>The guide</p>', NULL, NULL, NULL);
+    (55, 'EN', 'ALL', 'Guide', 'guide.html', '<p>The guide</p>', NULL, NULL, NULL),
+    (56, 'EN', 'ALL', 'Forum', 'default.aspx', '<%@ Page Inherits="GarmeRix.Libraries.Enterprises.Enterprise+Domain+Forum+Page" LinePragmas="false" %><html><head runat="server"><title>Example forum</title></head><body><form runat="server"></form></body></html>', NULL, NULL, NULL);
 SELECT setval(pg_get_serial_sequence('"' || t || '"', c), 100) FROM (VALUES ('Enterprises', 'EnterpriseId'), ('Users', 'UserId'), ('Domains', 'DomainId'),
     ('Css', 'CssId'), ('Themes', 'ThemeId'), ('Paths', 'PathId'), ('Forums', 'ForumId'), ('Classifications', 'ClassificationId'), ('Pages', 'PageId')) s (t, c);

@@ -44,7 +44,8 @@ Public Class SiteTests
         Dim News As String = Text("news.html")
         Assert.Contains("<h3>News</h3><div style='font-weight:bold'>Company</div><div style='padding-left:20px;'><a href='http://localhost/about.html'>About us</a></div>" &
                         "<div style='font-weight:bold'>General</div><div style='padding-left:20px;'><a href='http://localhost/Default.html'>Home</a></div>" &
-                        "<div style='padding-left:20px;'><a href='http://localhost/news.html'>News</a></div><div style=''><a href='http://localhost/docs/guide.html'>Guide</a></div>", News)
+                        "<div style='padding-left:20px;'><a href='http://localhost/news.html'>News</a></div><div style=''><a href='http://localhost/forum/default.aspx'>Forum</a></div>" &
+                        "<div style=''><a href='http://localhost/docs/guide.html'>Guide</a></div>", News)
         Assert.Contains("<h3>Latest</h3><a href='http://localhost/about.html'>About us</a><hr/><p>About the example</p><br/><br/>" &
                         "<a href='http://localhost/Default.html'>Home</a><hr/><h3>Welcome to the example site</h3><br/><br/><!--GarmeRix:Ctrls:LastPages:Items:End-->", News)
         Assert.DoesNotContain("<GarmeRix:Menu", News)
@@ -81,6 +82,23 @@ Public Class SiteTests
         Dim Utility As New VirtualProvider.DBUtility
         Assert.Equal("h1 {color: navy;}", Utility.GetHTMLSource(Site & "path.css&cssid=51"))
         Assert.Equal(" ", Utility.GetHTMLSource("http://localhost:1/Default.html", 2000))
+    End Sub
+
+    <Fact>
+    Public Sub ForumPageOpensWithItsHeadLinksAndBaseControls()
+        Dim Forum As String = Text("forum/default.aspx")
+        Assert.Contains("<link rel=""Stylesheet"" href=""/Forum/Forum.css""></link>", Forum)
+        Assert.Contains("<script type=""text/Javascript"" src=""/Forum/Validations.js""></script>", Forum)
+        Assert.Contains("/ScriptResource.axd?", Forum)
+        Assert.Contains("Sys.WebForms.PageRequestManager.getInstance().add_beginRequest(AjaxBeginRequest);", Forum)
+        For Each Hidden As String In {"hUploadType", "hUploadTypeName", "hUploadTypeLanguage", "hUserId", "hErrorText"}
+            Assert.Contains("id=""" & Hidden & """ type=""hidden""", Forum)
+        Next
+        For Each Resource As String In {"Please wait...", "Your request is being processed.", "Upload a picture", "Choose a picture from your computer"}
+            Assert.Contains(Resource, Forum)
+        Next
+        Assert.Contains("var f = $get('pnlControls_UPLOADS'), t = $get('lnkControls_UPLOADS')", Forum)
+        Assert.Contains("<input id=""AsyncFileUpload1"" type=""file"" name=""AsyncFileUpload1"" onchange=""document.getElementById(&#39;Throbber&#39;)", Forum)
     End Sub
 
     <Fact>

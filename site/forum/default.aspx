@@ -1,0 +1,1 @@
+<!-- Placeholder: the site serves this file's content from the database. -->
