@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # The example site on loopback. "install" installs what is missing from Debian; "start" builds,
 # loads the database with the example data (and any further .sql files given), starts the SQL
-# Server stand-in, fastcgi-mono-server4 and nginx; "stop" stops them.
+# Server stand-in, fastcgi-mono-server4 (serving the site at / and the web service stand-in
+# at /ws) and nginx; "stop" stops them.
 set -u
 here=$(cd "$(dirname "$0")" && pwd)
 top=$(dirname "$here")
@@ -33,7 +34,7 @@ start)
     bash "$top/Database/load.sh" "$here/example.sql" "$@" || exit 1
     dotnet "$top/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" > "$run/sqlserver.log" 2>&1 &
     echo $! > "$run/sqlserver.pid"
-    MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$here" /socket=tcp:127.0.0.1:19000 > "$run/fastcgi.log" 2>&1 &
+    MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$here",/ws:"$top/stubs/WsDataProvider" /socket=tcp:127.0.0.1:19000 > "$run/fastcgi.log" 2>&1 &
     echo $! > "$run/fastcgi.pid"
     nginx -p "$here/" -c nginx.conf || exit 1
     wait_port 14330 && wait_port 19000 && wait_port 18080 || exit 1

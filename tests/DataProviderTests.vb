@@ -53,6 +53,17 @@ Public Class DataProviderTests
     End Sub
 
     <Fact>
+    Public Sub WebServiceDataSourceRunsTheCommandThroughTheWebService()
+        Dim Provider As New DataProvider
+        Dim Pages As DataTable = Call_(Provider, "[Pages.SelectForControlLastPages]", "@DomainId|50|System.Data.SqlDbType.Int", "@PathId|50|System.Data.SqlDbType.Int",
+                                       "@LanguageId|EN|System.Data.SqlDbType.NChar|2", "@CultureId|en-us|System.Data.SqlDbType.NVarChar|16", "@GetPages|True|System.Data.SqlDbType.Bit",
+                                       "@GetPosts|False|System.Data.SqlDbType.Bit", "@SubItems|False|System.Data.SqlDbType.Bit", "@MaxItems|2|System.Data.SqlDbType.Int")
+        Assert.Equal(DataProvider.enumDataSource.WebService, Provider.DataSource)
+        Assert.Equal({"localhost/about.html", "localhost/Default.html"}, Pages.Rows.Cast(Of DataRow).Select(Function(R) CStr(R("Link"))))
+        Assert.Equal("<p>About the example</p>", Pages.Rows(0)("Code"))
+    End Sub
+
+    <Fact>
     Public Sub DatabaseErrorSurfacesAsSqlException()
         Dim Parameters As String() = {"@Name|Bo|System.Data.SqlDbType.NVarChar|128", "@Email|bo@example.com|System.Data.SqlDbType.NVarChar|128",
                                       "@Password|x|System.Data.SqlDbType.NVarChar|64", "@Newsletters|False|System.Data.SqlDbType.Bit", "@IP|127.0.0.1|System.Data.SqlDbType.NVarChar|15"}
