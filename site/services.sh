@@ -10,10 +10,10 @@ run=/tmp/backend-site
 
 install() {
     local need=""
-    command -v mono >/dev/null || need="$need mono-complete"
+    command -v mono >/dev/null && command -v mcs >/dev/null || need="$need mono-complete"
     command -v fastcgi-mono-server4 >/dev/null || need="$need mono-fastcgi-server4"
     command -v nginx >/dev/null || need="$need nginx"
-    command -v pg_ctlcluster >/dev/null || need="$need postgresql"
+    ls /usr/lib/postgresql/*/bin/postgres >/dev/null 2>&1 || need="$need postgresql"
     [ -z "$need" ] || { apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need; }
 }
 
