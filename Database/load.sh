@@ -1,10 +1,11 @@
 #!/usr/bin/env bash
-# Starts the machine's PostgreSQL cluster when it is down, then makes the database garmerix
-# anew (owner garmerix, password garmerix) and loads schema.sql and procedures.sql into it.
+# Starts the machine's PostgreSQL cluster (made first when there is none) when it is down, then
+# makes the database garmerix anew (owner garmerix, password garmerix) and loads schema.sql,
+# procedures.sql and the further .sql files given into it.
 set -eu
 cd "$(dirname "$0")"
+[ -n "$(pg_lsclusters -h)" ] || pg_createcluster "$(ls /usr/lib/postgresql | sort -n | tail -n 1)" main
 cluster=$(pg_lsclusters -h | head -n 1)
-[ -n "$cluster" ] || { echo "no PostgreSQL cluster" >&2; exit 1; }
 read -r version name port status _ <<< "$cluster"
 [ "$status" = online ] || pg_ctlcluster "$version" "$name" start
 psql_() { su postgres -c "PGOPTIONS=-cclient_min_messages=warning psql -v ON_ERROR_STOP=1 -q $*"; }
