@@ -44,18 +44,29 @@ CREATE FUNCTION "Domains.Insert"("UserId" integer, "EnterpriseId" integer, "Defa
     "Title" text DEFAULT NULL, "SubTitle" text DEFAULT NULL, "AddDefaultPage" boolean DEFAULT true)
 RETURNS TABLE ("EnterpriseId" integer, "DomainId" integer, "DomainsGroupId" integer, "ParentDomainId" integer, "ParentDomainsGroupId" integer)
 LANGUAGE sql AS $$
-    INSERT INTO "Domains" ("UserId", "EnterpriseId", "DefaultLanguageId", "DefaultCultureId", "Url", "DomainsGroupId", "ParentDomainId",
-        "ParentDomainsGroupId", "SubDomainId", "AffiliedOfDomainId", "AllowSubDomains", "AllowAffiliedSubDomains", "ClassificationId",
-        "LanguageRedirectEnabled", "PathLanguageRedirectEnabled", "PublicAccess", "PublicComments", "Theme", "Title", "SubTitle")
-    VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20)
-    RETURNING "EnterpriseId", "DomainId", "DomainsGroupId", "ParentDomainId", "ParentDomainsGroupId"
+    -- With AddDefaultPage the domain also gets its root path "/" and the page Default.html
+    -- there, in its default language with culture ALL, no theme and empty code.
+    WITH d AS (
+        INSERT INTO "Domains" ("UserId", "EnterpriseId", "DefaultLanguageId", "DefaultCultureId", "Url", "DomainsGroupId", "ParentDomainId",
+            "ParentDomainsGroupId", "SubDomainId", "AffiliedOfDomainId", "AllowSubDomains", "AllowAffiliedSubDomains", "ClassificationId",
+            "LanguageRedirectEnabled", "PathLanguageRedirectEnabled", "PublicAccess", "PublicComments", "Theme", "Title", "SubTitle")
+        VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20)
+        RETURNING *
+    ), pa AS (
+        INSERT INTO "Paths" ("DomainId", "Name", "PathStr") SELECT d."DomainId", 'Home', '/' FROM d WHERE $21 RETURNING "DomainId", "PathId"
+    ), pg AS (
+        INSERT INTO "Pages" ("DomainId", "PathId", "FileName") SELECT pa."DomainId", pa."PathId", 'Default.html' FROM pa RETURNING "PageId"
+    ), pl AS (
+        INSERT INTO "Pages.Languages" ("PageId", "LanguageId", "CultureId", "Name", "FileName", "Code") SELECT pg."PageId", $3, 'ALL', 'Home', 'Default.html', '' FROM pg
+    )
+    SELECT d."EnterpriseId", d."DomainId", d."DomainsGroupId", d."ParentDomainId", d."ParentDomainsGroupId" FROM d
 $$;
 
 CREATE FUNCTION "Domains.GetDomainIdByUrl"("Url" text) RETURNS TABLE ("DomainId" integer)
 LANGUAGE sql AS $$ SELECT d."DomainId" FROM "Domains" d WHERE d."Url" = $1 $$;
 
 -- The domain, every domain above it through ParentDomainId and every domain below it. An id
--- that is NULL comes back as 0, as the domain's own loader leaves it.
+-- that is NULL comes back as 0, as the domain's own loader leaves it, and a NULL Url or Name as ''.
 CREATE FUNCTION "Domains.SelectHierarchyUpAndDown"("DomainId" integer)
 RETURNS TABLE ("EnterpriseId" integer, "DomainId" integer, "DomainsGroupId" integer, "ParentDomainId" integer, "ParentDomainsGroupId" integer,
     "SubDomainId" integer, "AffiliedOfDomainId" integer, "AllowSubDomains" boolean, "AllowAffiliedSubDomains" boolean, "DefaultLanguageId" text,
@@ -71,7 +82,7 @@ LANGUAGE sql AS $$
     )
     SELECT h."EnterpriseId", h."DomainId", coalesce(h."DomainsGroupId", 0), coalesce(h."ParentDomainId", 0), coalesce(h."ParentDomainsGroupId", 0),
         coalesce(h."SubDomainId", 0), coalesce(h."AffiliedOfDomainId", 0), h."AllowSubDomains", h."AllowAffiliedSubDomains", h."DefaultLanguageId",
-        h."DefaultCultureId", h."Url", h."Name", h."LanguageRedirectEnabled", h."PathLanguageRedirectEnabled", h."Theme", h."Title", h."SubTitle"
+        h."DefaultCultureId", coalesce(h."Url", ''), coalesce(h."Name", ''), h."LanguageRedirectEnabled", h."PathLanguageRedirectEnabled", h."Theme", h."Title", h."SubTitle"
     FROM (SELECT * FROM "Up" UNION SELECT * FROM "Down") h ORDER BY h."DomainId"
 $$;
 
@@ -79,6 +90,10 @@ CREATE FUNCTION "Domains.Delete"("DomainId" integer, "EnterpriseId" integer, "Us
 LANGUAGE sql AS $$
     DELETE FROM "Domains.Users" du USING "Domains" d
     WHERE du."DomainId" = d."DomainId" AND d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3;
+    DELETE FROM "Pages.Languages" l USING "Pages" p, "Domains" d
+    WHERE l."PageId" = p."PageId" AND p."DomainId" = d."DomainId" AND d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3;
+    DELETE FROM "Pages" p USING "Domains" d WHERE p."DomainId" = d."DomainId" AND d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3;
+    DELETE FROM "Paths" pa USING "Domains" d WHERE pa."DomainId" = d."DomainId" AND d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3;
     DELETE FROM "Domains" d WHERE d."DomainId" = $1 AND d."EnterpriseId" = $2 AND d."UserId" = $3
     RETURNING d."DomainsGroupId" IS NOT NULL
 $$;
@@ -461,8 +476,9 @@ LANGUAGE sql AS $$
     WHERE v."CategoryId" = $1 AND ($2 IS NULL OR v."LanguageId" = upper($2)) AND ($3 IS NULL OR lower(v."CultureId") = lower($3) OR v."CultureId" = 'ALL')
 $$;
 
--- One page of threads: StartFromRecord counts from 1; OrderBy names a column of the view
--- (DateCreated, PostsNrPerLangCult, PostsNr, ViewsPerLangCult, Views), OrderDirection is ASC or DESC.
+-- One page of threads: StartFromRecord counts from 1; OrderBy names a column of the view in the
+-- caller's 16 characters (DateCreated, PostsNrPerLangCu, PostsNr, ViewsPerLangCult, Views),
+-- OrderDirection is ASC or DESC.
 CREATE FUNCTION "Forums.Categories.Threads.Languages"."SelectByCategoryIdByCustomOrder"("CategoryId" integer, "LanguageId" text DEFAULT NULL,
     "CultureId" text DEFAULT NULL, "StartFromRecord" integer DEFAULT 1, "MaxRecords" integer DEFAULT 10, "OrderBy" text DEFAULT 'DateCreated',
     "OrderDirection" text DEFAULT 'DESC')
@@ -473,9 +489,9 @@ LANGUAGE sql AS $$
     ORDER BY
         CASE WHEN upper($7) = 'ASC' AND $6 = 'DateCreated' THEN v."DateCreated" END ASC,
         CASE WHEN upper($7) <> 'ASC' AND $6 = 'DateCreated' THEN v."DateCreated" END DESC,
-        CASE WHEN upper($7) = 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCult' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
+        CASE WHEN upper($7) = 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCu' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
             WHEN 'ViewsPerLangCult' THEN v."ViewsPerLangCult" WHEN 'Views' THEN v."Views" END END ASC,
-        CASE WHEN upper($7) <> 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCult' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
+        CASE WHEN upper($7) <> 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCu' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
             WHEN 'ViewsPerLangCult' THEN v."ViewsPerLangCult" WHEN 'Views' THEN v."Views" END END DESC,
         v."ThreadId", v."LanguageId", v."CultureId"
     OFFSET greatest($4, 1) - 1 LIMIT $5

@@ -37,13 +37,16 @@ Public Class EnterpriseTests
         InRequest("http://example.com/domains.aspx",
                   Sub()
                       Assert.True(Top.Insert(1, 1, "EN", "US", "shop.example.net", Nothing, Nothing, Nothing, Nothing, Nothing))
-                      Assert.True(Shop.Insert(1, 1, "ES", "ES", "tienda.shop.example.net", Nothing, Top.DomainId, Top.DomainsGroupId, Nothing, Nothing, Title:="Tienda"))
+                      Assert.True(Shop.Insert(1, 1, "ES", "ES", "tienda.shop.example.net", Nothing, Top.DomainId, Top.DomainsGroupId, Nothing, Nothing, Title:="Tienda", AddDefaultPage:=False))
                   End Sub)
         Dim Files As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Files")
         Assert.True(Directory.Exists(Path.Combine(Files, "_E1", "_G" & Top.DomainId, "_P" & Top.DomainId, "_L" & Top.DomainId, "_D" & Top.DomainId)))
         Assert.True(Directory.Exists(Path.Combine(Files, "_E1", "_G" & Top.DomainId, "_P" & Top.DomainId, "_L" & Shop.DomainId, "_D" & Shop.DomainId)))
         Assert.Equal(Shop.DomainId, New Enterprise.Domain().GetDomainIdByUrl("tienda.shop.example.net"))
         Assert.Equal("Tienda", New Enterprise.Domain("tienda.shop.example.net").Title)
+        Dim Home As New Enterprise.Domain.Page.Language("shop.example.net", "/", "Default.html", "EN")
+        Assert.Equal({"Default.html", "EN", "ALL", "<!-- By GarmeRix -->"}, {Home.FileName, Home.LanguageId, Home.CultureId, Home.Code})
+        Assert.Null(New Enterprise.Domain.Page.Language("tienda.shop.example.net", "/", "Default.html", "ES").FileName)
     End Sub
 
     <Fact>
@@ -66,7 +69,11 @@ Public Class EnterpriseTests
         Dim Hierarchy As New Enterprise.Domain.DomainCollection(2)
         Dim Blog As Enterprise.Domain = Hierarchy(1)
         Assert.Equal(1, Blog.ParentDomainId)
-        Assert.Equal("ES", Blog.DefaultCultureId)
+        Assert.Equal({"ES", "blog.example.com", "Blog"}, {Blog.DefaultCultureId, Blog.Url, Blog.Name})
+        Dim Unnamed As New Enterprise.Domain()
+        InRequest("http://example.com/domains.aspx", Sub() Unnamed.Insert(1, 1, "EN", "GB", "unnamed.example.org", Nothing, 3, Nothing, Nothing, Nothing))
+        Dim Other As New Enterprise.Domain.DomainCollection(3)
+        Assert.Equal({"Other", "example.org", "", "unnamed.example.org"}, {Other(0).Name, Other(0).Url, Other(1).Name, Other(1).Url})
     End Sub
 
     <Fact>

@@ -25,6 +25,8 @@ Public Class ThreadTests
         Assert.Equal({3, 2}, {ByViews.CountNr, ByViews.CountNrAsPerUniqueThreads})
         Assert.Equal("Second thread", Assert.Single(ByViews.Cast(Of Forum.Category.Thread.Language)).Thread)
         Assert.Equal(0, English(0).CreatorId)
+        Dim ByPosts As New Threads.Languages(1, "EN", "ALL", 1, Threads.Languages.eOrderBy.PostsNrPerLangCult, "ASC")
+        Assert.Equal({2, 1}, ByPosts.Cast(Of Forum.Category.Thread.Language).Select(Function(T) T.ThreadId))
     End Sub
 
     <Fact>

@@ -428,6 +428,9 @@ Partial Public Class Enterprise
             Me.AllowAffiliedSubDomains = _AllowAffiliedSubDomains
             Me.DefaultLanguageId = _DefaultLanguageId
             Me.DefaultCultureId = DefaultCultureId
+            Me.Url = _Url
+            Me.Name = Name
+            Me.LanguageRedirectEnabled = _LanguageRedirectEnabled
             Me.Themed = _Theme
             Me.Title = _Title
             Me.SubTitle = _SubTitle
