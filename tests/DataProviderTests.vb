@@ -33,15 +33,15 @@ Public Class DataProviderTests
     <Fact>
     Public Sub SpecificEntryAppliesToItsCommandOnly()
         Dim Provider As New DataProvider
-        Assert.Equal(4, Call_(Provider, "[Users.Types.Select]").Rows.Count)
+        Assert.Equal(4, Provider.GetDataTable("[Users.Types.Select]", CommandType.StoredProcedure).Rows.Count)
         Assert.Equal("GarmeRixSpecific", Provider.DatabaseConnectionStringName)
         Assert.Contains("Application Name=Specific", Provider.DatabaseConnectionString)
         Assert.Equal(5, Provider.ConnectionTimeOut)
 
-        Dim Other As New DataProvider
-        Call_(Other, "[Users.Select]", "@UserId|0|System.Data.SqlDbType.Int")
-        Assert.Equal("GarmeRix", Other.DatabaseConnectionStringName)
-        Assert.Equal(30, Other.ConnectionTimeOut)
+        Call_(Provider, "[Users.Select]", "@UserId|0|System.Data.SqlDbType.Int")
+        Assert.Equal("GarmeRix", Provider.DatabaseConnectionStringName)
+        Assert.DoesNotContain("Application Name=Specific", Provider.DatabaseConnectionString)
+        Assert.Equal(30, Provider.ConnectionTimeOut)
     End Sub
 
     <Fact>
@@ -70,5 +70,22 @@ Public Class DataProviderTests
         Call_(New DataProvider, "[Users.Insert]", Parameters)
         Dim Failure As SqlException = Assert.Throws(Of SqlException)(Sub() Call_(New DataProvider, "[Users.Insert]", Parameters))
         Assert.Contains("duplicate key", Failure.Message)
+        ' The only connection of its pool must come back after each failure.
+        For Attempt As Integer = 1 To 2
+            Assert.Throws(Of SqlException)(Sub() Call_(New DataProvider, "[Missing.Procedure]"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub WebServiceCallGivesUpAfterTheConfiguredTimeout()
+        Dim Silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 14326)
+        Silent.Start()
+        Try
+            Dim Clock As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+            Assert.Throws(Of Net.WebException)(Sub() Call_(New DataProvider, "[Silent.Select]"))
+            Assert.True(Clock.Elapsed.TotalSeconds < 10, Clock.Elapsed.ToString)
+        Finally
+            Silent.Stop()
+        End Try
     End Sub
 End Class

@@ -96,9 +96,19 @@ Public Class DataProvider
         CType(System.Web.HttpContext.Current.Handler, System.Web.UI.Page).Title = "Cache invalidada razon: " + reason.ToString
     End Sub
     Public Function GetDataTable(ByVal CommandText As String, Optional ByVal CommandType As System.Data.CommandType = Nothing, Optional ByVal Parameters As System.Collections.ArrayList = Nothing, Optional ByVal DisposeCommandOnFinally As Boolean = True) As Data.DataTable
-        ' Every entry whose CommandText matches is applied in order, so later matches overwrite
-        ' earlier ones. The values stay on this instance and carry over to later calls for other
-        ' commands.
+        ' Each call starts again from the default settings, so the overrides of one command do
+        ' not carry over to the next. Every entry whose CommandText matches is then applied in
+        ' order, so later matches overwrite earlier ones.
+        Dim objDefaults As New DataProvider
+        Me.DataSource = objDefaults.DataSource
+        Me.DatabaseName = objDefaults.DatabaseName
+        Me.DatabaseVersion = objDefaults.DatabaseVersion
+        Me.DatabaseConnectionStringName = objDefaults.DatabaseConnectionStringName
+        Me.DatabaseConnectionString = objDefaults.DatabaseConnectionString
+        Me.ConnectionTimeOut = objDefaults.ConnectionTimeOut
+        Me.WebServiceUrl = objDefaults.WebServiceUrl
+        ' Without a list, the command runs with no parameters.
+        If IsNothing(Parameters) Then Parameters = New System.Collections.ArrayList
         For Each objDataProviderSpecificConfiguration As DataProviderDefaultSpecificConfiguration In DataProviderDefaultConfiguration.GetConfig.Specific
             If objDataProviderSpecificConfiguration.CommandText = CommandText Then
                 ' The name is assigned even when empty. The connection string loaded earlier is
@@ -132,8 +142,6 @@ Public Class DataProvider
                 Case enumDatabaseName.SQL
                     Dim I As Integer
                     Dim parameter As String = Nothing
-                    ' Parameters is read without a Nothing check on both the SQL and the web
-                    ' service paths. Callers pass a list, which may be empty.
                     For I = 0 To Parameters.Count - 1
                         parameter &= Parameters.Item(I).ToString
                     Next
@@ -171,52 +179,58 @@ Public Class DataProvider
                         'It's necessary to open the connection and execute the first command
                         'before creating the SqlCacheDependency . 
                         command.Connection.Open()
+                        ' The connection is closed, and its open transaction rolled back, even when
+                        ' the fill, the commit or the dependency throws.
+                        Try
 
-                        'Si la fecha o dato cambia en SQL (update o insert) se re-ejecutan los registros
-                        Dim dependency As New System.Web.Caching.SqlCacheDependency(command)
+                            'Si la fecha o dato cambia en SQL (update o insert) se re-ejecutan los registros
+                            Dim dependency As New System.Web.Caching.SqlCacheDependency(command)
 
-                        ' NotificationAutoEnlist is True by default; Mono does not implement its setter.
+                            ' NotificationAutoEnlist is True by default; Mono does not implement its setter.
 
-                        Dim Transaction As SqlTransaction
-                        ' The fill runs inside a transaction that is committed right after it.
-                        Transaction = command.Connection.BeginTransaction()
-                        Dim dt As Data.DataTable = Nothing
-                        Dim adapter As SqlDataAdapter
-                        command.Transaction = Transaction
-                        adapter = New SqlDataAdapter()
-                        adapter.SelectCommand = command
-                        ' Fill names the table after CommandText, and the lookup below uses that
-                        ' same name. The connection was opened beforehand, so Fill leaves it open
-                        ' for the commit and the Close call.
-                        adapter.Fill(ds, command.CommandText)
-                        command.Transaction.Commit()
+                            Dim Transaction As SqlTransaction
+                            ' The fill runs inside a transaction that is committed right after it.
+                            Transaction = command.Connection.BeginTransaction()
+                            Dim dt As Data.DataTable = Nothing
+                            Dim adapter As SqlDataAdapter
+                            command.Transaction = Transaction
+                            adapter = New SqlDataAdapter()
+                            adapter.SelectCommand = command
+                            ' Fill names the table after CommandText, and the lookup below uses that
+                            ' same name. The connection was opened beforehand, so Fill leaves it open
+                            ' for the commit and the Close call.
+                            adapter.Fill(ds, command.CommandText)
+                            command.Transaction.Commit()
 
-                        dt = ds.Tables(command.CommandText)
+                            dt = ds.Tables(command.CommandText)
 
-                        ' With no table of that name, nothing is cached and Nothing is returned.
-                        If Not IsNothing(dt) Then
-                            'Inserts the datatable into the cache
-                            Try
-                                ' HttpContext.Current.Cache and HttpRuntime.Cache are the same
-                                ' cache, so the lookup above finds this entry. An insert failure
-                                ' is swallowed, and the freshly read table is still returned.
-                                System.Web.HttpContext.Current.Cache.Insert(csd, dt, dependency)
-                            Catch ex As Exception
+                            ' With no table of that name, nothing is cached and Nothing is returned.
+                            If Not IsNothing(dt) Then
+                                'Inserts the datatable into the cache
+                                Try
+                                    ' HttpContext.Current.Cache and HttpRuntime.Cache are the same
+                                    ' cache, so the lookup above finds this entry. An insert failure
+                                    ' is swallowed, and the freshly read table is still returned.
+                                    System.Web.HttpContext.Current.Cache.Insert(csd, dt, dependency)
+                                Catch ex As Exception
 
-                            End Try
+                                End Try
 
-                        End If
+                            End If
 
 
-                        'Dispose, Close and Return
-                        If DisposeCommandOnFinally Then
-                            command.Dispose()
-                        End If
-                        ' The connection is closed whether or not the command was disposed.
-                        ' Disposing the command does not close its connection.
-                        command.Connection.Close()
+                            'Dispose, Close and Return
+                            If DisposeCommandOnFinally Then
+                                command.Dispose()
+                            End If
+                            ' The connection is closed whether or not the command was disposed.
+                            ' Disposing the command does not close its connection.
+                            command.Connection.Close()
 
-                        Return dt
+                            Return dt
+                        Finally
+                            connection.Dispose()
+                        End Try
                     End If
                 ' MySql and Oracle have no implementation and return Nothing. Unknown database
                 ' names also map to MySql.
@@ -224,8 +238,9 @@ Public Class DataProvider
             End Select
         ElseIf Me.DataSource = enumDataSource.WebService Then
             Dim WebService As New WsDataProvider.DataProvider
-            If Not IsNumeric(Me.ConnectionTimeOut) Then
-                WebService.Timeout = Me.ConnectionTimeOut
+            ' ConnectionTimeOut is in seconds, and the web service's Timeout in milliseconds.
+            If IsNumeric(Me.ConnectionTimeOut) Then
+                WebService.Timeout = Me.ConnectionTimeOut * 1000
             End If
             If Not String.IsNullOrEmpty(Me.WebServiceUrl) Then
                 WebService.Url = Me.WebServiceUrl
@@ -296,9 +311,9 @@ Public Class DataProvider
         ' parameter's type, or BigInt (enum value 0) for the first parameter.
         Dim _SqlDbType As System.Data.SqlDbType
         For Each parame As Object In Parameters
-            If Not IsNothing(parame.ToString.Split("|"c)(0)) AndAlso Not IsNothing(parame.ToString.Split("|"c)(1)) Then
+            If parame.ToString.Split("|").Length >= 2 AndAlso Not IsNothing(parame.ToString.Split("|"c)(0)) AndAlso Not IsNothing(parame.ToString.Split("|"c)(1)) Then
                 _SqlCommand.Parameters.Add(New SqlParameter(parame.ToString.Split("|"c)(0), parame.ToString.Split("|"c)(1)))
-                If Not IsNothing(parame.ToString.Split("|"c)(2)) Then
+                If parame.ToString.Split("|").Length >= 3 AndAlso Not IsNothing(parame.ToString.Split("|"c)(2)) Then
                     Select Case parame.ToString.Split("|"c)(2)
                         Case "System.Data.SqlDbType.Int" : _SqlDbType = System.Data.SqlDbType.Int
                         Case "System.Data.SqlDbType.BigInt" : _SqlDbType = System.Data.SqlDbType.BigInt
