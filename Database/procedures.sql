@@ -476,9 +476,8 @@ LANGUAGE sql AS $$
     WHERE v."CategoryId" = $1 AND ($2 IS NULL OR v."LanguageId" = upper($2)) AND ($3 IS NULL OR lower(v."CultureId") = lower($3) OR v."CultureId" = 'ALL')
 $$;
 
--- One page of threads: StartFromRecord counts from 1; OrderBy names a column of the view in the
--- caller's 16 characters (DateCreated, PostsNrPerLangCu, PostsNr, ViewsPerLangCult, Views),
--- OrderDirection is ASC or DESC.
+-- One page of threads: StartFromRecord counts from 1; OrderBy names a column of the view
+-- (DateCreated, PostsNrPerLangCult, PostsNr, ViewsPerLangCult, Views), OrderDirection is ASC or DESC.
 CREATE FUNCTION "Forums.Categories.Threads.Languages"."SelectByCategoryIdByCustomOrder"("CategoryId" integer, "LanguageId" text DEFAULT NULL,
     "CultureId" text DEFAULT NULL, "StartFromRecord" integer DEFAULT 1, "MaxRecords" integer DEFAULT 10, "OrderBy" text DEFAULT 'DateCreated',
     "OrderDirection" text DEFAULT 'DESC')
@@ -489,9 +488,9 @@ LANGUAGE sql AS $$
     ORDER BY
         CASE WHEN upper($7) = 'ASC' AND $6 = 'DateCreated' THEN v."DateCreated" END ASC,
         CASE WHEN upper($7) <> 'ASC' AND $6 = 'DateCreated' THEN v."DateCreated" END DESC,
-        CASE WHEN upper($7) = 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCu' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
+        CASE WHEN upper($7) = 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCult' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
             WHEN 'ViewsPerLangCult' THEN v."ViewsPerLangCult" WHEN 'Views' THEN v."Views" END END ASC,
-        CASE WHEN upper($7) <> 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCu' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
+        CASE WHEN upper($7) <> 'ASC' THEN CASE $6 WHEN 'PostsNrPerLangCult' THEN v."PostsNrPerLangCult" WHEN 'PostsNr' THEN v."PostsNr"
             WHEN 'ViewsPerLangCult' THEN v."ViewsPerLangCult" WHEN 'Views' THEN v."Views" END END DESC,
         v."ThreadId", v."LanguageId", v."CultureId"
     OFFSET greatest($4, 1) - 1 LIMIT $5

@@ -47,6 +47,7 @@ Public Class EnterpriseTests
         Dim Home As New Enterprise.Domain.Page.Language("shop.example.net", "/", "Default.html", "EN")
         Assert.Equal({"Default.html", "EN", "ALL", "<!-- By GarmeRix -->"}, {Home.FileName, Home.LanguageId, Home.CultureId, Home.Code})
         Assert.Null(New Enterprise.Domain.Page.Language("tienda.shop.example.net", "/", "Default.html", "ES").FileName)
+        Assert.Null(New Enterprise.Domain.Page(Home.PageId) With {.ClassificationId = Nothing}.ClassificationId)
     End Sub
 
     <Fact>

@@ -160,6 +160,9 @@ Public Class ForumTests
                       Dim Thread As New Forum.UrlVirtualVariable("/forum/t7-topic/")
                       Assert.Equal(Forum.UrlVirtualVariable.eForumAction.Posts, Thread.ActionRequested)
                       Assert.Equal(7, Thread.RequestedThreadId)
+                      Dim Described As New Forum.UrlVirtualVariable("/forum/c12-top-t5-tips/")
+                      Assert.Equal(Forum.UrlVirtualVariable.eForumAction.Threads, Described.ActionRequested)
+                      Assert.Equal({12, 0}, {Described.RequestedCategoryId, Described.RequestedThreadId})
                   End Sub)
     End Sub
 
@@ -172,6 +175,12 @@ Public Class ForumTests
         Assert.Equal("/forum/c12/pg3/default.aspx", New Forum.UrlVirtualVariable("/forum/c12/pg2/default.aspx", Forum.UrlVirtualVariable.eUrlVariableType.PageOfPaginationIdType, "3").ResultingUrl)
         Assert.Null(New Forum.UrlVirtualVariable("/forum/", Forum.UrlVirtualVariable.eUrlVariableType.BusinessIdType, "12", Nothing,
                                                  Forum.UrlVirtualVariable.eUrlVirtualVariableLanguageMode.LanguageAndCulture).ResultingUrl)
+        Assert.Equal("/company/forum/c12/default.aspx", New Forum.UrlVirtualVariable("/company/forum/default.aspx", Forum.UrlVirtualVariable.eUrlVariableType.BusinessIdType, "12").ResultingUrl)
+        Dim Bare As New Forum.UrlVirtualVariable() With {.NameInUrl = "c"}
+        Assert.Equal("/forum/c12/default.aspx", Bare.AddVirtualVariableAndValueFromUrl("/forum/default.aspx", "12"))
+        Dim Query As New Forum.UrlVirtualVariable() With {.NameInUrlDelimiterStart = "?", .NameInUrl = "c", .ValueInUrlDelimiter = "-", .ExtraStringInUrlDelimiterStart = "", .ExtraStringInUrlDelimiterEnd = "/"}
+        Assert.Equal("/forum/default.aspx?c12-news/", Query.AddVirtualVariableAndValueFromUrl("/forum/default.aspx", "12", "news"))
+        Assert.Equal("/forum/default.aspx", Query.RemoveVirtualVariableAndValueFromUrl("/forum/default.aspx?c12-news/"))
     End Sub
 
     <Fact>
@@ -179,5 +188,9 @@ Public Class ForumTests
         Assert.Equal("/shop/categoria12/page.aspx", New UrlVirtualVariable("/shop/page.aspx", UrlVirtualVariable.eUrlVariableType.Category, "12", Nothing,
                                                                           UrlVirtualVariable.eUrlVirtualVariableLanguageMode.Language, "ES").ResultingUrl)
         Assert.Equal("/shop/category12-red-shoes/", New UrlVirtualVariable("/shop/page.aspx", UrlVirtualVariable.eUrlVariableType.Category, "12", "Red Shoes").ResultingUrl)
+        Assert.Equal("/shop/luokka12/page.aspx", New UrlVirtualVariable("/shop/page.aspx", UrlVirtualVariable.eUrlVariableType.Category, "12", Nothing,
+                                                                       UrlVirtualVariable.eUrlVirtualVariableLanguageMode.Language, "FI").ResultingUrl)
+        Assert.Equal("/shop/contact/c12/page.aspx", New UrlVirtualVariable("/shop/contact/page.aspx", UrlVirtualVariable.eUrlVariableType.Category, "12", Nothing,
+                                                                          UrlVirtualVariable.eUrlVirtualVariableLanguageMode.Basic).ResultingUrl)
     End Sub
 End Class

@@ -14,7 +14,7 @@ Public Class SiteTests
 
     Private Shared Function Fetch(ByVal Page As String, Optional ByVal Language As String = "en-US,en;q=0.8") As HttpWebResponse
         Dim Request As HttpWebRequest = CType(WebRequest.Create(Site & Page), HttpWebRequest)
-        Request.Headers.Add("Accept-Language", Language)
+        If Language IsNot Nothing Then Request.Headers.Add("Accept-Language", Language)
         Request.AllowAutoRedirect = False
         Return CType(Request.GetResponse(), HttpWebResponse)
     End Function
@@ -34,6 +34,11 @@ Public Class SiteTests
         Assert.DoesNotContain("/old.css", English)
         Assert.Contains("<title>Example site</title></head><body><h1>Example site</h1><h2>Pages served from the database</h2>", English)
         Assert.Contains("<h3>Welcome to the example site</h3><!--GarmeRix:BodyEnd--><p>Example footer</p>", English)
+        Assert.EndsWith("<p>Example footer</p></body></html>", English)
+        ' Without Accept-Language the page comes in the domain's language, with its stylesheets.
+        Dim Unnamed As String = Text("Default.html", Nothing)
+        Assert.Contains("<h3>Welcome to the example site</h3>", Unnamed)
+        Assert.Contains("<link rel=""stylesheet"" href=""/path.css&cssid=50""", Unnamed)
         Dim Spanish As String = Text("Default.html", "es-ES")
         Assert.Contains("<h3>Bienvenido al sitio de ejemplo</h3><!--GarmeRix:BodyEnd--><p>Pie de página</p>", Spanish)
         Assert.DoesNotContain("cssid=51", Spanish)
@@ -73,8 +78,23 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub StylesheetIsServedByItsLink()
+    Public Sub StylesheetIsServedByItsLinkAndAPlainOneFromDisk()
         Assert.Equal("body { font-family: sans-serif; margin: 2em; }", Text("path.css&cssid=50"))
+        Dim Plain As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "site", "plain.css")
+        File.WriteAllText(Plain, "p { margin: 0; }")
+        Try
+            Assert.Equal("p { margin: 0; }", Text("plain.css"))
+        Finally
+            File.Delete(Plain)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MenusAreRenderedWhenAnEmptyOneComesFirst()
+        Dim Menu As String = "<!--<GarmeRix:Menu getPages=""{0}"" getPosts=""false"" maxitems=""1"" order=""0"" subitems=""false"" istyle="""" istyleC="""" istyleD="""" />--><!--GarmeRix:Ctrls:Menu:Items:Start--><!--GarmeRix:Ctrls:Menu:Items:End-->"
+        Dim Code As String = "<h3>Menus</h3>" & String.Format(Menu, "false") & "<hr/>" & String.Format(Menu, "true")
+        Assert.Equal("<h3>Menus</h3><!--GarmeRix:Ctrls:Menu:Items:End--><hr/><div style=''><a href='http://localhost/Default.html'>Home</a></div><!--GarmeRix:Ctrls:Menu:Items:End-->",
+                     New Enterprise.Domain.Page.Render().RenderPage(Code, 50, 50, "EN", "en-us"))
     End Sub
 
     <Fact>
@@ -86,7 +106,18 @@ Public Class SiteTests
 
     <Fact>
     Public Sub ForumPageOpensWithItsHeadLinksAndBaseControls()
-        Dim Forum As String = Text("forum/default.aspx")
+        ' A postback of the page, with its view state and a hidden field's value.
+        Dim Page As String = Text("forum/default.aspx"), Fields As String = "hUserId=7"
+        For Each Hidden As String In {"__VIEWSTATE", "__EVENTVALIDATION"}
+            Fields &= "&" & Hidden & "=" & Uri.EscapeDataString(System.Text.RegularExpressions.Regex.Match(Page, "id=""" & Hidden & """ value=""([^""]*)""").Groups(1).Value)
+        Next
+        Dim Forum As String
+        Using Client As New WebClient
+            Client.Headers.Add("Accept-Language", "en-US")
+            Client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Forum = Client.UploadString(Site & "forum/default.aspx", Fields)
+        End Using
+        Assert.Contains("id=""hUserId"" type=""hidden"" value=""7""", Forum)
         Assert.Contains("<link rel=""Stylesheet"" href=""/Forum/Forum.css""></link>", Forum)
         Assert.Contains("<script type=""text/Javascript"" src=""/Forum/Validations.js""></script>", Forum)
         Assert.Contains("/ScriptResource.axd?", Forum)

@@ -182,10 +182,10 @@ Partial Public Class Enterprise
                                         Dim PBodyS As Integer = FullTHCode.IndexOf("<!--GarmeRix:BodyStart-->")
                                         Dim PBodyE As Integer = FullTHCode.IndexOf("<!--GarmeRix:BodyEnd-->")
 
-                                        If PBodyS >= 0 Then
+                                        If PBodyS >= 0 AndAlso PBodyE >= PBodyS + 25 Then
                                             'Añadimos el Code en el theme
-                                            FullTHCode = FullTHCode.Remove(PBodyS + 24, PBodyE - (PBodyS + 24))
-                                            FullTHCode = FullTHCode.Insert(PBodyS + 24, Code)
+                                            FullTHCode = FullTHCode.Remove(PBodyS + 25, PBodyE - (PBodyS + 25))
+                                            FullTHCode = FullTHCode.Insert(PBodyS + 25, Code)
                                             FullCode = FullTHCode
                                         Else
                                             'No hay Theme, Insertamos el code
@@ -198,10 +198,9 @@ Partial Public Class Enterprise
 
                             Dim Render As New [Page].Render
                             ' AddCss receives the constructor's LanguageId and CultureId
-                            ' arguments, not the values read from the row into Me. When an
-                            ' argument is Nothing, its parameter string carries an empty
-                            ' value.
-                            FullCode = AddCss(FullCode, Me.DomainId, Me.PathId, LanguageId, CultureId)
+                            ' arguments. Where an argument is Nothing, it receives the value
+                            ' read from the row into Me instead.
+                            FullCode = AddCss(FullCode, Me.DomainId, Me.PathId, If(LanguageId, Me.LanguageId), If(CultureId, Me.CultureId))
 
                         End If
                     End If
@@ -405,7 +404,7 @@ Partial Public Class Enterprise
                         End If
 
                         'Prepara el siguiente control
-                        StartDetected = tcode.IndexOf(GarmeRixEnd, StartDetected + GarmeRixEnd.Length)
+                        StartDetected = tcode.IndexOf(GarmeRixEnd, StartDetected)
 
                         totalmatches = totalmatches - 1
                     End While
@@ -584,7 +583,7 @@ Partial Public Class Enterprise
                         tcode = tcode.Replace(wInternalCode, LoadLastPages(MaxItems, Order, SubItems, SDomainId, SPathId, LanguageId, CultureId))
 
                         'Prepara el siguiente control
-                        StartDetected = tcode.IndexOf(GarmeRixEnd, StartDetected + GarmeRixEnd.Length)
+                        StartDetected = tcode.IndexOf(GarmeRixEnd, StartDetected)
                         totalmatches = totalmatches - 1
                     End While
 

@@ -88,7 +88,7 @@ Partial Public Class Enterprise
                             Dim xParams As New ArrayList
                             xParams.Add("@ThreadId|" & ThreadId & "|System.Data.SqlDbType.Int")
                             xParams.Add("@Score|" & Score & "|System.Data.SqlDbType.Int")
-                            xParams.Add("@IP|" & IP & "|System.Data.SqlDbType.NVarChar|16")
+                            xParams.Add("@IP|" & IP & "|System.Data.SqlDbType.NVarChar|45")
                             ' A UserId of 0 means no user was given, and @UserId is then left
                             ' out of the call entirely instead of being sent as 0.
                             If Not UserId = 0 Then
@@ -391,7 +391,7 @@ Partial Public Class Enterprise
                             ' eOrderBy.PostsNr goes out as the text "PostsNr". Renaming a
                             ' member changes what the procedure receives, while renumbering
                             ' has no effect.
-                            xParams.Add("@OrderBy|" & OrderBy.ToString & "|System.Data.SqlDbType.NVarChar|16")
+                            xParams.Add("@OrderBy|" & OrderBy.ToString & "|System.Data.SqlDbType.NVarChar|18")
                             ' The direction text goes to the procedure as given. The default
                             ' "DESC" fills the whole length of 4.
                             xParams.Add("@OrderDirection|" & OrderDirection & "|System.Data.SqlDbType.NVarChar|4")

@@ -71,7 +71,8 @@ Partial Public Class Enterprise
                     Next
                     ActionRequested = eForumAction.Home
                     ' A category or thread is recognised only when its one-letter marker is
-                    ' followed directly by a digit.
+                    ' followed directly by a digit. The first one ends the scan, so the
+                    ' description that follows it is not read as another marker.
                     For i = PosFirstForumActionName To PosLastFrontSlas
                         If Url.Substring(i, 1) = nCategory Then
                             If IsNumeric(Url.Substring(i + 1, 1)) Then
@@ -93,6 +94,7 @@ Partial Public Class Enterprise
                                 Next
                                 RequestedCategoryId = CategoryIdStr
                                 RequestedDescription = Url.Substring(PosFirstNumberInNumericId, (Url.Length - PosFirstNumberInNumericId))
+                                Exit For
                             End If
                         ElseIf Url.Substring(i, 1) = nThread Then
                             If IsNumeric(Url.Substring(i + 1, 1)) Then
@@ -110,6 +112,7 @@ Partial Public Class Enterprise
                                 Next
                                 RequestedThreadId = ThreadIdStr
                                 RequestedDescription = Url.Substring(PosFirstNumberInNumericId, (Url.Length - PosFirstNumberInNumericId))
+                                Exit For
                             End If
                         End If
                     Next

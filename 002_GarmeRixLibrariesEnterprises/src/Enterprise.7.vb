@@ -20,39 +20,42 @@ Partial Public Class Enterprise
                     ' NameInUrl begins a path segment.
                     If strName = "" Then strName = "/"
                     strName &= NameInUrl
-                    ' Only the first occurrence of the marker is removed; a URL without it is
-                    ' returned unchanged.
-                    If strLanguageModeNameInPage.IndexOf(strName) <> -1 Then
+                    ' Only the first occurrence of the marker followed by a digit of its value
+                    ' is removed, so a segment that merely begins with NameInUrl, such as
+                    ' "/company/" for "/c", stays. A URL without it is returned unchanged.
+                    Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(strLanguageModeNameInPage, System.Text.RegularExpressions.Regex.Escape(strName) & "[0-9]")
+                    If NameMatch.Success Then
                         ' Everything before the marker is kept, and the marker's own leading
                         ' delimiter is dropped along with the name.
-                        strStart = strLanguageModeNameInPage.Substring(0, strLanguageModeNameInPage.IndexOf(strName))
+                        strStart = strLanguageModeNameInPage.Substring(0, NameMatch.Index)
                         If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
                             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
                                 ' The cut starts at the first ValueInUrlDelimiter after the
                                 ' name, and that delimiter is kept. Example: NameInUrl
-                                ' "lang-", ValueInUrlDelimiter "/", url
-                                ' "/forum/lang-en/threads.aspx". The marker "/lang-" is found
+                                ' "pg", ValueInUrlDelimiter "/", url
+                                ' "/forum/pg12/threads.aspx". The marker "/pg" is found
                                 ' at index 6, so strStart is "/forum". The search from index
-                                ' 12 finds "/" at 14, and the result is "/forum/threads.aspx".
+                                ' 9 finds "/" at 11, and the result is "/forum/threads.aspx".
                                 ' If no delimiter follows the value, IndexOf returns -1 and
                                 ' Substring throws ArgumentOutOfRangeException.
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, strLanguageModeNameInPage.IndexOf(strName) + strName.Length))
+                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
                             Else
                                 ' With extra-string delimiters set, the cut starts at
                                 ' ExtraStringInUrlDelimiterEnd instead. The value and any
                                 ' extra string before that delimiter are removed together, and
                                 ' the end delimiter itself is kept. If it does not occur after
                                 ' the name, IndexOf returns -1 and Substring throws.
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ExtraStringInUrlDelimiterEnd, strLanguageModeNameInPage.IndexOf(strName) + strName.Length))
+                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length))
                             End If
                         Else
-                            ' With a start delimiter set, both branches cut at
-                            ' ValueInUrlDelimiter, so any extra string after the value stays
-                            ' in the result.
+                            ' With a start delimiter set, the cut starts at ValueInUrlDelimiter.
+                            ' With extra-string delimiters set, everything up to and including
+                            ' ExtraStringInUrlDelimiterEnd goes, so the extra string that
+                            ' AddVirtualVariableAndValueFromUrl appended goes with the value.
                             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, strLanguageModeNameInPage.IndexOf(strName) + strName.Length))
+                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
                             Else
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, strLanguageModeNameInPage.IndexOf(strName) + strName.Length))
+                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length) + ExtraStringInUrlDelimiterEnd.Length)
                             End If
                         End If
                     Else
@@ -73,7 +76,7 @@ Partial Public Class Enterprise
                     Dim strModeOfCategoryNameInPage As String = url
                     Dim strStart As String = ""
 
-                    If (IsNothing(ExtraStringInUrlDelimiterEnd) Or ExtraStringInUrlDelimiterEnd.Equals("")) And Not IsNothing(ExtraStringInUrlDelimiterStart) And Not ExtraStringInUrlDelimiterEnd.Equals("") Then
+                    If (IsNothing(ExtraStringInUrlDelimiterEnd) OrElse ExtraStringInUrlDelimiterEnd.Equals("")) AndAlso Not IsNothing(ExtraStringInUrlDelimiterStart) AndAlso ExtraStringInUrlDelimiterEnd <> "" Then
 
                     ElseIf (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
                         If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
@@ -582,7 +585,8 @@ Partial Public Class Enterprise
         End Class
         Partial Public Class Page
             Private DataProvider As New DataProvider
-            Private _DomainId, _PathId, _PageId, _ParentPageId, _ClassificationId As Integer
+            Private _DomainId, _PathId, _PageId, _ParentPageId As Integer
+            Private _ClassificationId As Nullable(Of Integer)
             ''' <summary>
             ''' These Nullable Booleans keep a third state, Nothing, apart from True and False.
             ''' </summary>

@@ -637,27 +637,30 @@ Public Class Email
 
 		' A SmtpClient created with no arguments takes its host and port from the
 		' application's mail settings. Those settings apply when SmtpHost is Nothing.
-		Dim SmtpClient As New System.Net.Mail.SmtpClient
-		SmtpClient.Credentials = SmtpCredentials
-		SmtpClient.DeliveryMethod = DeliveryMethod
-		If Not SmtpHost Is Nothing Then SmtpClient.Host = SmtpHost
+		' Both the client and the message are disposed when Send returns or throws.
+		Using SmtpClient As New System.Net.Mail.SmtpClient
+			SmtpClient.Credentials = SmtpCredentials
+			SmtpClient.DeliveryMethod = DeliveryMethod
+			If Not SmtpHost Is Nothing Then SmtpClient.Host = SmtpHost
 
-		Dim MailMessage As New System.Net.Mail.MailMessage
-		MailMessage.From = FROM
-		Dim MailAddress As System.Net.Mail.MailAddress
-		' Only the address of each recipient is copied, so display names in TOs are not kept
-		' on the message.
-		For Each MailAddress In TOs
-			MailMessage.To.Add(MailAddress.Address)
-		Next
-		MailMessage.Subject = Subject
-		' The body is always sent as HTML.
-		MailMessage.IsBodyHtml = True
-		MailMessage.Body = Body
+			Using MailMessage As New System.Net.Mail.MailMessage
+				MailMessage.From = FROM
+				Dim MailAddress As System.Net.Mail.MailAddress
+				' Only the address of each recipient is copied, so display names in TOs are not kept
+				' on the message.
+				For Each MailAddress In TOs
+					MailMessage.To.Add(MailAddress.Address)
+				Next
+				MailMessage.Subject = Subject
+				' The body is always sent as HTML.
+				MailMessage.IsBodyHtml = True
+				MailMessage.Body = Body
 
-		' A failed delivery throws from here.
-		SmtpClient.Send(MailMessage)
-		Return True
+				' A failed delivery throws from here.
+				SmtpClient.Send(MailMessage)
+				Return True
+			End Using
+		End Using
 
 	End Function
 

@@ -156,13 +156,15 @@ Partial Public Class Enterprise
                     'Check if cookies enabled
                     If HttpContext.Current.Request.Browser.Cookies Then
 
-                        'Create Cookie
-                        HttpContext.Current.Response.Cookies.Add(New HttpCookie("Developer.GarmeRix_ForumsOf_" & DomainStr, "CookiesEnabled12345678910-12345678910-123456798910-12345678910"))
-
-                        ' Request.Cookies returns Nothing when no cookie of that name exists.
+                        ' Request.Cookies returns Nothing when no cookie of that name exists. It is
+                        ' read before the cookie is added to the response, which on .NET also adds
+                        ' it to the request's cookies, so only a cookie the browser sent back counts.
                         If Not IsNothing(HttpContext.Current.Request.Cookies("Developer.GarmeRix_ForumsOf_" & DomainStr)) Then
                             CookiesEnabled = True
                         End If
+
+                        'Create Cookie
+                        HttpContext.Current.Response.Cookies.Add(New HttpCookie("Developer.GarmeRix_ForumsOf_" & DomainStr, "CookiesEnabled12345678910-12345678910-123456798910-12345678910"))
 
                     End If
 

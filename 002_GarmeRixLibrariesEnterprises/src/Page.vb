@@ -230,6 +230,7 @@ Partial Public Class Enterprise
                     LoadingBgText.Controls.Add(LtlNewLineAndTab)
                     Dim CloseLink As New Literal
                     CloseLink.Text = "<b onclick=$find('" + mpeControls_UPLOADS.ClientID + "').hide();>X</b>"
+                    LoadingBgText.Controls.Add(CloseLink)
                     Label11 = New Label()
                     Label11.Text = My.Resources.ResourceManager.GetString("Resources.Forum.UploadPictureDetails")
                     LoadingBgText.Controls.Add(Label11)
@@ -259,13 +260,12 @@ Partial Public Class Enterprise
                 End Sub
 
                 ''' <summary>
-                ''' AddBaseControls runs before MyBase.OnLoad raises Load, so Load handlers of
-                ''' derived pages already find these controls on the first request.
+                ''' AddBaseControls runs on every request, postbacks included, before
+                ''' MyBase.OnLoad raises Load, so Load handlers of derived pages always find
+                ''' these controls and the posted values reach them.
                 ''' </summary>
                 Protected Overrides Sub OnLoad(e As EventArgs)
-                    If Not IsPostBack Then
-                        AddBaseControls()
-                    End If
+                    AddBaseControls()
                     MyBase.OnLoad(e)
                 End Sub
 

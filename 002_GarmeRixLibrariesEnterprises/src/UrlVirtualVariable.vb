@@ -36,7 +36,7 @@ Public Class UrlVirtualVariable
                         Case eUrlVirtualVariableLanguageMode.Language
                             ' With no language given, the "ALL" entry is used.
                             If IsNothing(LanguageId) Then LanguageId = "ALL"
-                            NameInUrl = nCategoryLanguage.Items.FindByValue(LanguageId).Text
+                            NameInUrl = nCategoryLanguage.Items.FindByValue(LanguageId)?.Text
                             If NameInUrl Is Nothing Then Throw New Exception
                     End Select
                     ' An empty start delimiter makes the search prefix the name with "/".
@@ -75,23 +75,27 @@ Public Class UrlVirtualVariable
             NameInUrlToSearch = "/"
         End If
         NameInUrlToSearch += NameInUrl
-        ' The match is the first place "/"+NameInUrl occurs, which can be a segment that only
-        ' begins with NameInUrl. Only that first occurrence is removed.
-        If Not tmpurl.IndexOf(NameInUrlToSearch) = -1 Then
-            tmpResultString = tmpurl.Substring(0, tmpurl.IndexOf(NameInUrlToSearch))
+        ' The match is the first place "/"+NameInUrl occurs followed by a digit of its value, so a
+        ' segment that only begins with NameInUrl, such as "/contact/" for "/c", stays. Only that
+        ' first occurrence is removed.
+        Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(tmpurl, System.Text.RegularExpressions.Regex.Escape(NameInUrlToSearch) & "[0-9]")
+        If NameMatch.Success Then
+            tmpResultString = tmpurl.Substring(0, NameMatch.Index)
             If (NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart)) Then
                 If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") And (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, tmpurl.IndexOf(NameInUrlToSearch) + NameInUrlToSearch.Length))
+                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
                 Else
                     ' With a title, everything up to the next "/" after the name is skipped.
                     ' "/shop/c12-red-shoes/page.aspx" becomes "/shop/page.aspx".
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ExtraStringInUrlDelimiterEnd, tmpurl.IndexOf(NameInUrlToSearch) + NameInUrlToSearch.Length))
+                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length))
                 End If
             Else
                 If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") And (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, tmpurl.IndexOf(NameInUrlToSearch) + NameInUrlToSearch.Length))
+                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
                 Else
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, tmpurl.IndexOf(NameInUrlToSearch) + NameInUrlToSearch.Length))
+                    ' With a title, everything up to and including the ExtraStringInUrlDelimiterEnd
+                    ' that AddVirtualVariableAndValueFromUrl appended after it is skipped.
+                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length) + ExtraStringInUrlDelimiterEnd.Length)
                 End If
             End If
         Else
@@ -107,7 +111,7 @@ Public Class UrlVirtualVariable
 
         Dim tmpurl As String = url
         Dim tmpResultString As String = ""
-        If (IsNothing(ExtraStringInUrlDelimiterEnd) Or ExtraStringInUrlDelimiterEnd.Equals("")) And (Not IsNothing(ExtraStringInUrlDelimiterStart) And Not ExtraStringInUrlDelimiterEnd.Equals("")) Then
+        If (IsNothing(ExtraStringInUrlDelimiterEnd) OrElse ExtraStringInUrlDelimiterEnd.Equals("")) AndAlso (Not IsNothing(ExtraStringInUrlDelimiterStart) AndAlso ExtraStringInUrlDelimiterEnd <> "") Then
         Else
             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") And (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
                 If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
@@ -146,7 +150,7 @@ Public Class UrlVirtualVariable
     End Enum
 
     Dim nCategory As String = "c"
-    Dim nCategoryLanguage As New ArrValuePerLanguage("ALL=category,EN=category,ES=categoria,IT=lacategoria,FR=categorie,PT=acategoria,DA=kategori,NL=socategorie,FI=luokka ,NO=velgkategori ,HU=kategoria,PL=plKategoria,RO=rocategoria,SR=Kategorija,SV=svkategori,TR=Statu")
+    Dim nCategoryLanguage As New ArrValuePerLanguage("ALL=category,EN=category,ES=categoria,IT=lacategoria,FR=categorie,PT=acategoria,DA=kategori,NL=socategorie,FI=luokka,NO=velgkategori,HU=kategoria,PL=plKategoria,RO=rocategoria,SR=Kategorija,SV=svkategori,TR=Statu")
     ''' <summary>
     ''' Used only as a lookup from language code (item value) to category word (item text).
     ''' </summary>

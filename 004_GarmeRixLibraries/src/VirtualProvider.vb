@@ -87,15 +87,16 @@ Public Class VirtualProvider
             Dim Lang As String = Nothing
             Dim LanguageId As String = Nothing
             Dim DefaultLanguageId As String() = HttpContext.Current.Request.UserLanguages
-            ' The request needs at least one Accept-Language entry, because the first one is used.
-            Dim LanguageIdSingleDefaultLanguageId As String = DefaultLanguageId(0).ToLowerInvariant.Trim
+            ' The first Accept-Language entry is used. Without one, LanguageId and Lang stay
+            ' Nothing and the page comes in the domain's default language.
+            Dim LanguageIdSingleDefaultLanguageId As String = If(IsNothing(DefaultLanguageId), Nothing, DefaultLanguageId(0).ToLowerInvariant.Trim)
 
             ' LanguageId is always Nothing at this point, so it always comes from the browser
             ' language.
             If IsNothing(LanguageId) Then
                 LanguageId = LanguageIdSingleDefaultLanguageId
             End If
-            If Not LanguageId.Contains("-") Then
+            If Not IsNothing(LanguageId) AndAlso Not LanguageId.Contains("-") Then
                 ' A bare code is doubled, so "en" becomes "en-EN".
                 LanguageId = LanguageId.ToLower & "-" & LanguageId.ToUpper
             End If
@@ -170,7 +171,7 @@ Public Class VirtualProvider
             Else
                 ' OK
                 LReturn &= "<BR/><BR/><HR/>" & Page.FullCode.Replace("vbcrlf", vbCrLf)
-                Return Page.FullCode.Replace("vbcrlf", vbCrLf) & "<h2>:Page.RedirectTo:" & HttpUtility.HtmlEncode(Page.RedirectTo) & ":</h2>" & HttpUtility.HtmlEncode(Lang) & "--XYZLanguageId-" & HttpUtility.HtmlEncode(Convert.ToString(HttpContext.Current.Items("LanguageId")))
+                Return Page.FullCode.Replace("vbcrlf", vbCrLf)
             End If
             ' This is reached for a redirect culture other than "ALL". Response.End stops the
             ' request here.
@@ -194,15 +195,15 @@ Public Class VirtualProvider
         Function GetHTMLSource(ByVal url As String, Optional ByVal TimeOutMs As Integer = 20000) As String
             Try
                 url = url.Replace(vbTab, "")
-                Dim req As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(url), resp As System.Net.WebResponse, s As System.IO.StreamReader
+                Dim req As System.Net.HttpWebRequest = System.Net.HttpWebRequest.Create(url)
                 ' The timeout is in milliseconds, so the default 20000 is 20 seconds.
                 req.Timeout = TimeOutMs
-                resp = req.GetResponse
-                s = New System.IO.StreamReader(resp.GetResponseStream)
-                ' Tabs and line feeds are removed, but carriage returns are kept.
-                Dim LiteralResult As String = s.ReadToEnd.Replace(vbTab, "").Replace(vbLf, "")
-                resp.Close()
-                Return LiteralResult
+                Using resp As System.Net.WebResponse = req.GetResponse, s As New System.IO.StreamReader(resp.GetResponseStream)
+                    ' Tabs and line feeds are removed, but carriage returns are kept.
+                    Dim LiteralResult As String = s.ReadToEnd.Replace(vbTab, "").Replace(vbLf, "")
+                    resp.Close()
+                    Return LiteralResult
+                End Using
             Catch
                 Return " "
             End Try
@@ -363,8 +364,11 @@ Public Class VirtualProvider
         ''' <returns></returns> 
         Public Overrides Function GetFile(ByVal VirtualPath As String) As System.Web.Hosting.VirtualFile
             Dim SearchOnDb As Boolean = False
-            ' SearchOnDb is fixed at False, so every file, even one on disk, is served through
-            ' _VirtualFile and GetFileContents.
+            ' Only pages and the stylesheets named by a cssid come from the database. Any other
+            ' file, such as a user control, a master page or a plain stylesheet, is read from disk.
+            If Not (VirtualPath.Contains(".htm") OrElse VirtualPath.Contains(".aspx") OrElse VirtualPath.Contains("cssid")) Then Return Previous.GetFile(VirtualPath)
+            ' SearchOnDb is fixed at False, so every such file, even one on disk, is served
+            ' through _VirtualFile and GetFileContents.
             If (Not SearchOnDb OrElse System.IO.File.Exists(System.Web.HttpContext.Current.Server.MapPath(VirtualPath))) Then
                 Return New _VirtualFile(VirtualPath, Me)
             Else
@@ -412,20 +416,21 @@ Public Class VirtualProvider
             ' Virtual paths get a database dependency, and physical ones keep the previous
             ' provider's dependency.
             If IsPathVirtual(virtualPath) Then
-                Dim connection As New SqlClient.SqlConnection("Data Source=.\;Integrated Security=True;Initial Catalog=GarmeRix;")
+                Using connection As New SqlClient.SqlConnection("Data Source=.\;Integrated Security=True;Initial Catalog=GarmeRix;")
 
-                Dim command As SqlClient.SqlCommand = New SqlClient.SqlCommand("SELECT 1", connection)
-                command.Connection.Open()
+                    Dim command As SqlClient.SqlCommand = New SqlClient.SqlCommand("SELECT 1", connection)
+                    command.Connection.Open()
 
 
-                ' The dependency must be created before the command runs, because
-                ' SqlCacheDependency attaches its notification to that execution; running
-                ' ExecuteScalar first would leave it with nothing to watch.
-                Dim cacheDependency As New System.Web.Caching.SqlCacheDependency(command)
-                command.ExecuteScalar()
-                command.Connection.Close()
+                    ' The dependency must be created before the command runs, because
+                    ' SqlCacheDependency attaches its notification to that execution; running
+                    ' ExecuteScalar first would leave it with nothing to watch.
+                    Dim cacheDependency As New System.Web.Caching.SqlCacheDependency(command)
+                    command.ExecuteScalar()
+                    command.Connection.Close()
 
-                Return cacheDependency
+                    Return cacheDependency
+                End Using
             Else
                 Return Previous.GetCacheDependency(virtualPath, virtualPathDependencies, utcStart)
             End If
