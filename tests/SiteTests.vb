@@ -54,6 +54,8 @@ Public Class SiteTests
         Assert.Contains("<h3>Latest</h3><a href='http://localhost/about.html'>About us</a><hr/><p>About the example</p><br/><br/>" &
                         "<a href='http://localhost/Default.html'>Home</a><hr/><h3>Welcome to the example site</h3><br/><br/><!--GarmeRix:Ctrls:LastPages:Items:End-->", News)
         Assert.DoesNotContain("<GarmeRix:Menu", News)
+        ' Without Accept-Language the controls take the page's language.
+        Assert.Contains("<h3>Latest</h3><a href='http://localhost/about.html'>About us</a>", Text("news.html", Nothing))
     End Sub
 
     <Fact>

@@ -159,8 +159,9 @@ Public Class VirtualProvider
                         ' page in place, and anything else redirects.
                         If Page.FileName.ToLower = FileTtoFind.ToLower Then
                             ' The store holds line breaks as the literal text "vbcrlf", which is
-                            ' turned back into CR LF here.
-                            Return Render.RenderPage(Page.FullCode.Replace("vbcrlf", vbCrLf), Page.DomainId, Page.PathId, Lang, LanguageId)
+                            ' turned back into CR LF here. Without a browser language, the
+                            ' controls take the page's own language and culture.
+                            Return Render.RenderPage(Page.FullCode.Replace("vbcrlf", vbCrLf), Page.DomainId, Page.PathId, If(Lang, Page.LanguageId), If(LanguageId, Page.CultureId))
                         Else
                             HttpContext.Current.Response.Redirect("http://" & Page.RedirectTo)
                         End If
