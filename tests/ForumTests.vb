@@ -181,6 +181,9 @@ Public Class ForumTests
         Dim Query As New Forum.UrlVirtualVariable() With {.NameInUrlDelimiterStart = "?", .NameInUrl = "c", .ValueInUrlDelimiter = "-", .ExtraStringInUrlDelimiterStart = "", .ExtraStringInUrlDelimiterEnd = "/"}
         Assert.Equal("/forum/default.aspx?c12-news/", Query.AddVirtualVariableAndValueFromUrl("/forum/default.aspx", "12", "news"))
         Assert.Equal("/forum/default.aspx", Query.RemoveVirtualVariableAndValueFromUrl("/forum/default.aspx?c12-news/"))
+        Dim Language As New Forum.UrlVirtualVariable() With {.NameInUrl = "lang-", .NameInUrlDelimiterStart = "", .ValueInUrlDelimiter = "/", .ExtraStringInUrlDelimiterStart = "", .ExtraStringInUrlDelimiterEnd = ""}
+        Assert.Equal("http://forum.example.test/foro/lang-es/default.aspx", Language.AddVirtualVariableAndValueFromUrl("http://forum.example.test/foro/default.aspx", "es"))
+        Assert.Equal("http://forum.example.test/foro/default.aspx", Language.RemoveVirtualVariableAndValueFromUrl("http://forum.example.test/foro/lang-es/default.aspx"))
     End Sub
 
     <Fact>

@@ -20,10 +20,12 @@ Partial Public Class Enterprise
                     ' NameInUrl begins a path segment.
                     If strName = "" Then strName = "/"
                     strName &= NameInUrl
-                    ' Only the first occurrence of the marker followed by a digit of its value
-                    ' is removed, so a segment that merely begins with NameInUrl, such as
+                    ' Only the first occurrence of the marker is removed. For the class's own id
+                    ' markers (category, thread, page) it must be followed by a digit of its
+                    ' value, so a segment that merely begins with NameInUrl, such as
                     ' "/company/" for "/c", stays. A URL without it is returned unchanged.
-                    Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(strLanguageModeNameInPage, System.Text.RegularExpressions.Regex.Escape(strName) & "[0-9]")
+                    Dim IdMarker As Boolean = NameInUrl = nCategory OrElse NameInUrl = nThread OrElse NameInUrl = nPageOfPagination
+                    Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(strLanguageModeNameInPage, System.Text.RegularExpressions.Regex.Escape(strName) & If(IdMarker, "[0-9]", ""))
                     If NameMatch.Success Then
                         ' Everything before the marker is kept, and the marker's own leading
                         ' delimiter is dropped along with the name.
@@ -32,10 +34,10 @@ Partial Public Class Enterprise
                             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
                                 ' The cut starts at the first ValueInUrlDelimiter after the
                                 ' name, and that delimiter is kept. Example: NameInUrl
-                                ' "pg", ValueInUrlDelimiter "/", url
-                                ' "/forum/pg12/threads.aspx". The marker "/pg" is found
+                                ' "lang-", ValueInUrlDelimiter "/", url
+                                ' "/forum/lang-en/threads.aspx". The marker "/lang-" is found
                                 ' at index 6, so strStart is "/forum". The search from index
-                                ' 9 finds "/" at 11, and the result is "/forum/threads.aspx".
+                                ' 12 finds "/" at 14, and the result is "/forum/threads.aspx".
                                 ' If no delimiter follows the value, IndexOf returns -1 and
                                 ' Substring throws ArgumentOutOfRangeException.
                                 strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
