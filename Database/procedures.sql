@@ -1,7 +1,7 @@
 -- One function per stored procedure that the code calls, named as the procedure and returning
 -- the columns its callers read. Parameters are named as the callers' @names.
 
--- Users (003 User.vb, User.Types.vb)
+-- Users (GarmeRix.Libraries: User.vb, User.Types.vb)
 CREATE FUNCTION "Users.SelectByEmailAndPassword"("Email" text, "Password" text) RETURNS SETOF "Users"
 LANGUAGE sql AS $$ SELECT * FROM "Users" WHERE "Email" = $1 AND "Password" = $2 $$;
 
@@ -31,7 +31,7 @@ LANGUAGE sql AS $$ SELECT * FROM "Users.Types" ORDER BY "UserTypeId" $$;
 CREATE FUNCTION "Domains.Users.Select"("UserId" integer) RETURNS SETOF "Domains.Users"
 LANGUAGE sql AS $$ SELECT * FROM "Domains.Users" WHERE "UserId" = $1 ORDER BY "DomainId" $$;
 
--- Domains (002 Enterprise.vb)
+-- Domains (Enterprise.vb)
 CREATE FUNCTION "Domains.GetByDomainStr"("DomainStr" text) RETURNS SETOF "Domains"
 LANGUAGE sql AS $$ SELECT * FROM "Domains" WHERE "Url" = $1 $$;
 
@@ -98,8 +98,9 @@ LANGUAGE sql AS $$
     RETURNING d."DomainsGroupId" IS NOT NULL
 $$;
 
--- Custom data (002 Enterprise.vb, Enterprise.2.vb, Enterprise.8.vb). A language or culture left
--- out selects every one.
+-- Custom data (Enterprise.vb, ForumDomainCollectionAndCustomFieldValues.vb,
+-- PathsThemesCustomDataTypesEmailAndLanguages.vb). A language or culture left out selects every
+-- one.
 CREATE FUNCTION "Users.CustomFields.Names.Languages.Select"("DomainId" integer, "LanguageId" text DEFAULT NULL, "CultureId" text DEFAULT NULL)
 RETURNS TABLE ("Name" text, "IsMandatory" boolean, "NameTranslated" text, "CustomFieldId" integer, "DataTypeId" integer, "DataType" text,
     "CustomDataTypeId" integer, "CustomDataType" text, "Lenght" integer, "Description" text, "DefaultBitValue" boolean)
@@ -141,12 +142,12 @@ $$;
 CREATE FUNCTION "Languages.Languages.Select"() RETURNS SETOF "Languages.Languages"
 LANGUAGE sql AS $$ SELECT * FROM "Languages.Languages" ORDER BY "LanguageId", "LanguageIdAsTranslatedTo" $$;
 
--- Stylesheets (002 Enterprise.vb)
+-- Stylesheets (Enterprise.vb)
 CREATE FUNCTION "Css.Select"("CssId" integer) RETURNS SETOF "Css"
 LANGUAGE sql AS $$ SELECT * FROM "Css" WHERE "CssId" = $1 $$;
 
--- Site (002 Domain.vb, Enterprise.8.vb; 004 VirtualProvider.vb). Languages are compared in
--- upper case and cultures in lower case, so "EN" and "en-us" find "en-US"; a culture of ALL
+-- Site (Domain.vb, PathsThemesCustomDataTypesEmailAndLanguages.vb; VirtualProvider.vb). Languages
+-- are compared in upper case and cultures in lower case, so "EN" and "en-us" find "en-US"; a culture of ALL
 -- stands in for any other.
 CREATE TYPE "Pages.Languages.SelectByStrs.Row" AS ("PageId" integer, "PathId" integer, "DomainId" integer, "LanguageId" text, "CultureId" text,
     "Name" text, "FileName" text, "Code" text, "RedirectTo" text, "RedirectLanguageId" text, "RedirectCultureId" text, "Theme" boolean,
@@ -249,8 +250,9 @@ LANGUAGE sql AS $$
     ORDER BY v."PathId", v."LanguageId", v."CultureOrder"
 $$;
 
--- Forum (002 Enterprise.2.vb to Enterprise.7.vb, Forum.vb). A procedure whose name is longer
--- than PostgreSQL's 63-byte names stands in the schema named by the part before its last dot.
+-- Forum (Forum.vb and the other Forum*.vb files of GarmeRix.Libraries.Enterprises). A procedure
+-- whose name is longer than PostgreSQL's 63-byte names stands in the schema named by the part
+-- before its last dot.
 CREATE SCHEMA "Forums.Categories.Languages";
 CREATE SCHEMA "Forums.Categories.Threads.Languages";
 CREATE SCHEMA "Forums.Categories.Threads.Languages.Posts";

@@ -3,7 +3,7 @@ Imports System.Net.Mail
 Imports GarmeRix.Libraries.Enterprises
 
 ''' <summary>
-''' 002: stylesheets, domains, custom data, languages and e-mail, against the seed rows of
+''' Enterprises: stylesheets, domains, custom data, languages and e-mail, against the seed rows of
 ''' seed.sql.
 ''' </summary>
 Public Class EnterpriseTests

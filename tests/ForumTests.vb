@@ -5,8 +5,8 @@ Imports GarmeRix.Libraries.Enterprises
 Imports Forum = GarmeRix.Libraries.Enterprises.Enterprise.Domain.Forum
 
 ''' <summary>
-''' 002 forum: the forum of a path, its categories, languages, URLs and cookies, against the forum
-''' of example.com in seed.sql.
+''' Enterprises, the forum: the forum of a path, its categories, languages, URLs and cookies,
+''' against the forum of example.com in seed.sql.
 ''' </summary>
 Public Class ForumTests
     Inherits WebTest

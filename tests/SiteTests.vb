@@ -4,7 +4,7 @@ Imports GarmeRix.Libraries
 Imports GarmeRix.Libraries.Enterprises
 
 ''' <summary>
-''' 004 and the site: requests to the example site started by site/services.sh (domain
+''' VirtualProvider and the site: requests to the example site started by site/services.sh (domain
 ''' localhost, data in site/example.sql), and the path and theme classes it rests on.
 ''' </summary>
 Public Class SiteTests

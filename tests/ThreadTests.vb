@@ -3,8 +3,8 @@ Imports Forum = GarmeRix.Libraries.Enterprises.Enterprise.Domain.Forum
 Imports Threads = GarmeRix.Libraries.Enterprises.Enterprise.Domain.Forum.Category.Threads
 
 ''' <summary>
-''' 002 forum: threads, posts, ratings and member sign-in, against the forum of example.com in
-''' seed.sql.
+''' Enterprises, the forum: threads, posts, ratings and member sign-in, against the forum of
+''' example.com in seed.sql.
 ''' </summary>
 Public Class ThreadTests
     Inherits WebTest

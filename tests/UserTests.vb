@@ -3,7 +3,7 @@ Imports GarmeRix.Libraries
 Imports GarmeRix.Libraries.DataProviders
 
 ''' <summary>
-''' 003: users, their domains and user types, against the seed rows of seed.sql.
+''' GarmeRix.Libraries: users, their domains and user types, against the seed rows of seed.sql.
 ''' </summary>
 Public Class UserTests
     Inherits WebTest
