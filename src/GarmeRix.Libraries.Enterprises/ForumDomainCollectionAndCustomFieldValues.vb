@@ -208,8 +208,6 @@ Partial Public Class Enterprise
             Private _PathStr As String
             Private _Name As String
 
-            '28-10-2011 CustomWork: Logo Real-Time
-            ' II-10-03-2009 21-09-2011   Customization Work: Forum logo and Description
             Private _LogoUrl As String
             Private _Description As String
             Private _MetaTitle As String
@@ -290,7 +288,6 @@ Partial Public Class Enterprise
                 End Get
             End Property
 
-            '28-10-2011
             Public Property LogoUrl() As String
                 Set(ByVal Value As String)
                     Me._LogoUrl = Value
@@ -300,7 +297,6 @@ Partial Public Class Enterprise
                 End Get
             End Property
 
-            '13-10-2011
             Public Property Description() As String
                 Set(ByVal Value As String)
                     Me._Description = Value
@@ -392,10 +388,8 @@ Partial Public Class Enterprise
                 Me.PathStr = DT.Rows(0)("PathStr")
                 Me.Name = DT.Rows(0)("Name")
 
-                '28-10-2011
                 Me.LogoUrl = DT.Rows(0)("LogoUrl")
 
-                '13-10-2011
                 Me.Description = DT.Rows(0)("Description")
 
                 Me.MetaTitle = DT.Rows(0)("MetaTitle")
@@ -473,7 +467,7 @@ Partial Public Class Enterprise
                     ' CultureInfo accepts the language id in any letter case, and an id it
                     ' does not know throws. Each item's text is the native name, a pipe and
                     ' the id, for example "English|EN". Its value is the row's CultureId.
-                    Dim _CultureInfo As New Globalization.CultureInfo(CStr(dr("LanguageId"))) ' 07 / 06 / 2012
+                    Dim _CultureInfo As New Globalization.CultureInfo(CStr(dr("LanguageId")))
                     LanguagesCultures.Add(New ListItem(_CultureInfo.NativeName & "|" & dr("LanguageId"), dr("CultureId")))
                 Next
 
@@ -481,7 +475,6 @@ Partial Public Class Enterprise
 
             End Function
 
-            ' 09-06-2011 II-06-03-2009 - Write Metas Tags
             Public Sub WriteMetaTags(ByVal Page As Web.UI.Page)
                 ' The page needs a server-side head, since Page.Header is used directly. Each
                 ' call adds another Literal, so calling twice writes the tags twice. MetaTitle
