@@ -6,7 +6,7 @@ Imports GarmeRix.Libraries.DataProviders.WsDataProvider
 
 Public Class DataProvider
     Private DependencyChanged As Boolean = False
-#Region "Propertues"
+#Region "Properties"
     Public Property Version As System.Version
     Public Property DataSource As enumDataSource
     Public Property DatabaseName As enumDatabaseName
@@ -34,7 +34,6 @@ Public Class DataProvider
     ''' later in GetDataTable.
     ''' </summary>
     Public Sub New()
-        Dim objDataProviderWebConfiguration As New DataProviderDefaultConfiguration
         Dim strDatabaseVersion As String
         Dim strVersion As String = DataProviderDefaultConfiguration.GetConfig.Version
         Select Case strVersion.ToString.Split(".").Length - 1
@@ -141,30 +140,30 @@ Public Class DataProvider
             Select Case Me.DatabaseName
                 Case enumDatabaseName.SQL
                     Dim I As Integer
-                    Dim parameter As String = Nothing
+                    Dim ParametersText As String = Nothing
                     For I = 0 To Parameters.Count - 1
-                        parameter &= Parameters.Item(I).ToString
+                        ParametersText &= Parameters.Item(I).ToString
                     Next
                     ' The cache key is the command text followed by every parameter string, joined
                     ' with no separator and in list order. For example, "[X]" with
                     ' "@Id|3|System.Data.SqlDbType.Int" gives the key
                     ' "[X]@Id|3|System.Data.SqlDbType.Int". Reordering the parameters produces a
                     ' different cache entry.
-                    Dim csd As String = CommandText & parameter
+                    Dim CacheKey As String = CommandText & ParametersText
                     ' A cached table with zero rows counts as a miss, so an empty result is
                     ' queried again on every call.
-                    If Not IsNothing(System.Web.HttpRuntime.Cache.Get(csd)) AndAlso
-                        CType(System.Web.HttpRuntime.Cache.Get(csd), Data.DataTable).Rows.Count <> 0 Then
+                    If Not IsNothing(System.Web.HttpRuntime.Cache.Get(CacheKey)) AndAlso
+                        CType(System.Web.HttpRuntime.Cache.Get(CacheKey), Data.DataTable).Rows.Count <> 0 Then
                         ' The page title diagnostic is shown only for this one command. It needs a
                         ' current request whose handler is a Page.
                         If CommandText = "[Languages.Cultures.SelectCulturesByLanguageId]" Then
-                            CType(System.Web.HttpContext.Current.Handler, System.Web.UI.Page).Title = "Desde CACHE !" + csd
+                            CType(System.Web.HttpContext.Current.Handler, System.Web.UI.Page).Title = "Desde CACHE !" + CacheKey
                         End If
 
-                        Return System.Web.HttpRuntime.Cache.Get(csd)
+                        Return System.Web.HttpRuntime.Cache.Get(CacheKey)
                     Else
                         If CommandText = "[Languages.Cultures.SelectCulturesByLanguageId]" Then
-                            CType(System.Web.HttpContext.Current.Handler, System.Web.UI.Page).Title = "INSERTADA CACHE:- " + csd
+                            CType(System.Web.HttpContext.Current.Handler, System.Web.UI.Page).Title = "INSERTADA CACHE:- " + CacheKey
                         End If
 
                         Dim connection As New SqlConnection(DatabaseConnectionString)
@@ -211,7 +210,7 @@ Public Class DataProvider
                                     ' HttpContext.Current.Cache and HttpRuntime.Cache are the same
                                     ' cache, so the lookup above finds this entry. An insert failure
                                     ' is swallowed, and the freshly read table is still returned.
-                                    System.Web.HttpContext.Current.Cache.Insert(csd, dt, dependency)
+                                    System.Web.HttpContext.Current.Cache.Insert(CacheKey, dt, dependency)
                                 Catch ex As Exception
 
                                 End Try
@@ -310,11 +309,11 @@ Public Class DataProvider
         ' This is declared outside the loop. A type text that matches no Case keeps the previous
         ' parameter's type, or BigInt (enum value 0) for the first parameter.
         Dim _SqlDbType As System.Data.SqlDbType
-        For Each parame As Object In Parameters
-            If parame.ToString.Split("|").Length >= 2 AndAlso Not IsNothing(parame.ToString.Split("|"c)(0)) AndAlso Not IsNothing(parame.ToString.Split("|"c)(1)) Then
-                _SqlCommand.Parameters.Add(New SqlParameter(parame.ToString.Split("|"c)(0), parame.ToString.Split("|"c)(1)))
-                If parame.ToString.Split("|").Length >= 3 AndAlso Not IsNothing(parame.ToString.Split("|"c)(2)) Then
-                    Select Case parame.ToString.Split("|"c)(2)
+        For Each Parameter As Object In Parameters
+            If Parameter.ToString.Split("|").Length >= 2 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(0)) AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(1)) Then
+                _SqlCommand.Parameters.Add(New SqlParameter(Parameter.ToString.Split("|"c)(0), Parameter.ToString.Split("|"c)(1)))
+                If Parameter.ToString.Split("|").Length >= 3 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(2)) Then
+                    Select Case Parameter.ToString.Split("|"c)(2)
                         Case "System.Data.SqlDbType.Int" : _SqlDbType = System.Data.SqlDbType.Int
                         Case "System.Data.SqlDbType.BigInt" : _SqlDbType = System.Data.SqlDbType.BigInt
                         Case "System.Data.SqlDbType.Binary" : _SqlDbType = System.Data.SqlDbType.Binary
@@ -350,34 +349,34 @@ Public Class DataProvider
                     End Select
                     ' The parameter is found again by name, so parameter names within one list
                     ' must be distinct.
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).SqlDbType = _SqlDbType
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).SqlDbType = _SqlDbType
                 End If
                 ' An empty size field is skipped. Otherwise the text is converted to an Integer.
-                If parame.ToString.Split("|").Length >= 4 AndAlso Not IsNothing(parame.ToString.Split("|"c)(3)) AndAlso parame.ToString.Split("|"c)(3) <> "" Then
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).Size = parame.ToString.Split("|"c)(3)
+                If Parameter.ToString.Split("|").Length >= 4 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(3)) AndAlso Parameter.ToString.Split("|"c)(3) <> "" Then
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).Size = Parameter.ToString.Split("|"c)(3)
                 End If
-                If parame.ToString.Split("|").Length >= 5 AndAlso Not IsNothing(parame.ToString.Split("|"c)(4)) Then
+                If Parameter.ToString.Split("|").Length >= 5 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(4)) Then
                     ' Only "ParameterDirection.Output" is recognised. Any other text leaves the
                     ' direction as Input.
-                    Select Case parame.ToString.Split("|"c)(4)
-                        Case "ParameterDirection.Output" : _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).Direction = System.Data.ParameterDirection.Output
+                    Select Case Parameter.ToString.Split("|"c)(4)
+                        Case "ParameterDirection.Output" : _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).Direction = System.Data.ParameterDirection.Output
                     End Select
                 End If
-                If parame.ToString.Split("|").Length >= 6 AndAlso Not IsNothing(parame.ToString.Split("|"c)(5)) Then
+                If Parameter.ToString.Split("|").Length >= 6 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(5)) Then
                     ' The text is converted to a Boolean, for example "True" or "False".
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).IsNullable = parame.ToString.Split("|"c)(5)
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).IsNullable = Parameter.ToString.Split("|"c)(5)
                 End If
-                If parame.ToString.Split("|").Length >= 7 AndAlso Not IsNothing(parame.ToString.Split("|"c)(6)) Then
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).Precision = parame.ToString.Split("|"c)(6)
+                If Parameter.ToString.Split("|").Length >= 7 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(6)) Then
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).Precision = Parameter.ToString.Split("|"c)(6)
                 End If
-                If parame.ToString.Split("|").Length >= 8 AndAlso Not IsNothing(parame.ToString.Split("|"c)(7)) Then
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).Scale = parame.ToString.Split("|"c)(7)
+                If Parameter.ToString.Split("|").Length >= 8 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(7)) Then
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).Scale = Parameter.ToString.Split("|"c)(7)
                 End If
-                If parame.ToString.Split("|").Length >= 9 AndAlso Not IsNothing(parame.ToString.Split("|"c)(8)) Then
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).SourceColumn = parame.ToString.Split("|"c)(8)
+                If Parameter.ToString.Split("|").Length >= 9 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(8)) Then
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).SourceColumn = Parameter.ToString.Split("|"c)(8)
                 End If
-                If parame.ToString.Split("|").Length >= 10 AndAlso Not IsNothing(parame.ToString.Split("|"c)(9)) Then
-                    _SqlCommand.Parameters(parame.ToString.Split("|"c)(0)).SourceVersion = parame.ToString.Split("|"c)(9)
+                If Parameter.ToString.Split("|").Length >= 10 AndAlso Not IsNothing(Parameter.ToString.Split("|"c)(9)) Then
+                    _SqlCommand.Parameters(Parameter.ToString.Split("|"c)(0)).SourceVersion = Parameter.ToString.Split("|"c)(9)
                 End If
             End If
         Next

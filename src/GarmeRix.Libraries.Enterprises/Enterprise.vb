@@ -728,12 +728,11 @@ Partial Public Class Enterprise
                                         ByVal DataType As String, _
                                         ByVal CustomDataTypeId As Integer, _
                                         ByVal CustomDataType As String, _
-                                        ByVal Lenghta As Integer, _
+                                        ByVal Lenght As Integer, _
                                         Optional ByVal Description As String = Nothing, _
                                         Optional ByVal DefaultBitValue As Boolean = Nothing)
 
-                            ' Lenghta is stored in Lenght. The other arguments map to the
-                            ' properties of the same name.
+                            ' Each argument maps to the property of the same name.
                             Me.Name = Name
                             Me.IsMandatory = IsMandatory
                             Me.NameTranslated = NameTranslated
@@ -742,7 +741,7 @@ Partial Public Class Enterprise
                             Me.DataType = DataType
                             Me.CustomDataTypeId = CustomDataTypeId
                             Me.CustomDataType = CustomDataType
-                            Me.Lenght = Lenghta
+                            Me.Lenght = Lenght
                             Me.Description = Description
                             Me.DefaultBitValue = DefaultBitValue
 

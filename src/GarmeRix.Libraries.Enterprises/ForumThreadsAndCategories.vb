@@ -619,16 +619,16 @@ Partial Public Class Enterprise
 
                     Dim oCategory As Category
                     For Each oRow As DataRow In oDataTable.Rows
-                        ' ForumId2 is taken from the row and is separate from the ForumId
+                        ' RowForumId is taken from the row and is separate from the ForumId
                         ' argument.
                         Dim DomainId As Integer = oRow("DomainId")
-                        Dim ForumId2 As Integer = oRow("ForumId")
+                        Dim RowForumId As Integer = oRow("ForumId")
                         Dim CategoryId As Integer = oRow("CategoryId")
                         ' A null ParentCategoryId is kept as Nothing instead of 0, so a
                         ' missing parent can be told apart from a real id.
                         Dim ParentCategoryId As Integer? = If(IsDBNull(oRow("ParentCategoryId")), Nothing, CType(CInt(oRow("ParentCategoryId")), Integer?))
                         oCategory = New Category(DomainId, _
-                                                    ForumId2, _
+                                                    RowForumId, _
                                                     CategoryId, _
                                                     ParentCategoryId, _
                                                     oRow("Name"), _

@@ -12,7 +12,6 @@ Partial Public Class Enterprise
                 ''' followed by NameInUrl.
                 ''' </summary>
                 Public Function RemoveVirtualVariableAndValueFromUrl(ByVal url As String, Optional ByVal _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, Optional ByVal LanguageId As String = Nothing, Optional ByVal CultureId As String = Nothing) As String
-                    Dim strLanguageModeNameInPage As String = url
                     Dim strStart As String = ""
                     Dim strName As String = NameInUrlDelimiterStart
                     ' A Nothing string compares equal to "" in Visual Basic, so an unset start
@@ -25,11 +24,11 @@ Partial Public Class Enterprise
                     ' value, so a segment that merely begins with NameInUrl, such as
                     ' "/company/" for "/c", stays. A URL without it is returned unchanged.
                     Dim IdMarker As Boolean = NameInUrl = nCategory OrElse NameInUrl = nThread OrElse NameInUrl = nPageOfPagination
-                    Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(strLanguageModeNameInPage, System.Text.RegularExpressions.Regex.Escape(strName) & If(IdMarker, "[0-9]", ""))
+                    Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(url, System.Text.RegularExpressions.Regex.Escape(strName) & If(IdMarker, "[0-9]", ""))
                     If NameMatch.Success Then
                         ' Everything before the marker is kept, and the marker's own leading
                         ' delimiter is dropped along with the name.
-                        strStart = strLanguageModeNameInPage.Substring(0, NameMatch.Index)
+                        strStart = url.Substring(0, NameMatch.Index)
                         If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
                             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
                                 ' The cut starts at the first ValueInUrlDelimiter after the
@@ -40,14 +39,14 @@ Partial Public Class Enterprise
                                 ' 12 finds "/" at 14, and the result is "/forum/threads.aspx".
                                 ' If no delimiter follows the value, IndexOf returns -1 and
                                 ' Substring throws ArgumentOutOfRangeException.
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
+                                strStart &= url.Substring(url.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
                             Else
                                 ' With extra-string delimiters set, the cut starts at
                                 ' ExtraStringInUrlDelimiterEnd instead. The value and any
                                 ' extra string before that delimiter are removed together, and
                                 ' the end delimiter itself is kept. If it does not occur after
                                 ' the name, IndexOf returns -1 and Substring throws.
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length))
+                                strStart &= url.Substring(url.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length))
                             End If
                         Else
                             ' With a start delimiter set, the cut starts at ValueInUrlDelimiter.
@@ -55,13 +54,13 @@ Partial Public Class Enterprise
                             ' ExtraStringInUrlDelimiterEnd goes, so the extra string that
                             ' AddVirtualVariableAndValueFromUrl appended goes with the value.
                             If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") AndAlso (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
+                                strStart &= url.Substring(url.IndexOf(ValueInUrlDelimiter, NameMatch.Index + strName.Length))
                             Else
-                                strStart &= strLanguageModeNameInPage.Substring(strLanguageModeNameInPage.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length) + ExtraStringInUrlDelimiterEnd.Length)
+                                strStart &= url.Substring(url.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + strName.Length) + ExtraStringInUrlDelimiterEnd.Length)
                             End If
                         End If
                     Else
-                        strStart = strLanguageModeNameInPage
+                        strStart = url
                     End If
 
                     Return strStart
@@ -75,7 +74,6 @@ Partial Public Class Enterprise
                 ''' is set.
                 ''' </summary>
                 Public Function AddVirtualVariableAndValueFromUrl(ByVal url As String, ByVal value As String, Optional ByVal ExtraString As String = Nothing, Optional ByVal _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, Optional ByVal LanguageId As String = Nothing, Optional ByVal CultureId As String = Nothing) As String
-                    Dim strModeOfCategoryNameInPage As String = url
                     Dim strStart As String = ""
 
                     If (IsNothing(ExtraStringInUrlDelimiterEnd) OrElse ExtraStringInUrlDelimiterEnd.Equals("")) AndAlso Not IsNothing(ExtraStringInUrlDelimiterStart) AndAlso ExtraStringInUrlDelimiterEnd <> "" Then
@@ -89,12 +87,12 @@ Partial Public Class Enterprise
                             ' "threads.aspx". RemoveVirtualVariableAndValueFromUrl turns that
                             ' back into "/forum/threads.aspx". A url with no "/" gives
                             ' LastIndexOf -1, so the segment is put at the very front.
-                            strStart = strModeOfCategoryNameInPage.Substring(0, url.LastIndexOf("/") + 1) & Me.NameInUrl & value & ValueInUrlDelimiter
-                            strStart &= strModeOfCategoryNameInPage.Substring(url.LastIndexOf("/") + 1)
+                            strStart = url.Substring(0, url.LastIndexOf("/") + 1) & Me.NameInUrl & value & ValueInUrlDelimiter
+                            strStart &= url.Substring(url.LastIndexOf("/") + 1)
                         Else
                             ' With a start delimiter, the pieces are appended at the end of
                             ' the whole URL instead of being inserted before the file part.
-                            Dim res() As String = {strModeOfCategoryNameInPage, NameInUrlDelimiterStart, NameInUrl, value, ValueInUrlDelimiter}
+                            Dim res() As String = {url, NameInUrlDelimiterStart, NameInUrl, value, ValueInUrlDelimiter}
                             strStart = String.Concat(res)
                         End If
                     Else
@@ -104,12 +102,12 @@ Partial Public Class Enterprise
                             ' String.Concat treats a Nothing element as empty, so an omitted
                             ' ExtraString adds nothing between ValueInUrlDelimiter and
                             ' ExtraStringInUrlDelimiterEnd.
-                            Dim res() As String = {strModeOfCategoryNameInPage.Substring(0, url.LastIndexOf("/") + 1), NameInUrl, value, ValueInUrlDelimiter, ExtraString, ExtraStringInUrlDelimiterEnd}
+                            Dim res() As String = {url.Substring(0, url.LastIndexOf("/") + 1), NameInUrl, value, ValueInUrlDelimiter, ExtraString, ExtraStringInUrlDelimiterEnd}
                             strStart = String.Concat(res)
                         Else
                             ' Here too the whole URL is kept, and the segment, ExtraString and
                             ' the end delimiter are appended after it.
-                            Dim res() As String = {strModeOfCategoryNameInPage, Me.NameInUrlDelimiterStart, NameInUrl, value, ValueInUrlDelimiter, ExtraString, ExtraStringInUrlDelimiterEnd}
+                            Dim res() As String = {url, Me.NameInUrlDelimiterStart, NameInUrl, value, ValueInUrlDelimiter, ExtraString, ExtraStringInUrlDelimiterEnd}
                             strStart = String.Concat(res)
                         End If
                     End If

@@ -1,4 +1,4 @@
-Imports Common
+Imports GarmeRix.Libraries.Common
 
 Partial Public Class Enterprise
     Partial Public Class Domain
@@ -46,7 +46,7 @@ Partial Public Class Enterprise
                 ''' and page 2.
                 ''' </summary>
                 Public Sub New(ByVal Url As String)
-                    Dim PosLastFrontSlas As Integer = Url.LastIndexOf("/")
+                    Dim PosLastFrontSlash As Integer = Url.LastIndexOf("/")
                     Dim PosFirstForumActionName As Integer = 0
                     Dim PosFirstPageVarName As Integer = 0
                     Dim PosFirstNumberInNumericId As Integer = 0
@@ -54,16 +54,16 @@ Partial Public Class Enterprise
                     ' Keeps the last "/" before the final one that does not start "/pg". In
                     ' the example above that is the slash before "c12", so "forum" is never
                     ' scanned for c or t.
-                    For i = 0 To PosLastFrontSlas - 1
-                        If Url.Substring(i, 1) = "/" AndAlso Url.Substring(i, 3) <> "/pg" Then
+                    For i = 0 To PosLastFrontSlash - 1
+                        If Url.Substring(i, 1) = "/" AndAlso Url.Substring(i, 1 + nPageOfPagination.Length) <> "/" & nPageOfPagination Then
                             PosFirstForumActionName = i
                         End If
                     Next
                     ' The i bound keeps the substring of length 1 + nPageOfPagination.Length
                     ' inside the string. PosFirstPageVarName points at the first character
                     ' after "/pg". In the example, the match at 15 gives 18.
-                    For i = 0 To PosLastFrontSlas - 1
-                        If i < PosLastFrontSlas - nPageOfPagination.Length Then
+                    For i = 0 To PosLastFrontSlash - 1
+                        If i < PosLastFrontSlash - nPageOfPagination.Length Then
                             If Url.Substring(i, 1 + nPageOfPagination.Length) = ("/" & nPageOfPagination) Then
                                 PosFirstPageVarName = i + 1 + nPageOfPagination.Length
                             End If
@@ -73,7 +73,7 @@ Partial Public Class Enterprise
                     ' A category or thread is recognised only when its one-letter marker is
                     ' followed directly by a digit. The first one ends the scan, so the
                     ' description that follows it is not read as another marker.
-                    For i = PosFirstForumActionName To PosLastFrontSlas
+                    For i = PosFirstForumActionName To PosLastFrontSlash
                         If Url.Substring(i, 1) = nCategory Then
                             If IsNumeric(Url.Substring(i + 1, 1)) Then
                                 ActionRequested = eForumAction.Threads
@@ -82,7 +82,7 @@ Partial Public Class Enterprise
                                 ' gives 12. More digits than an Integer can hold raise an
                                 ' OverflowException.
                                 Dim CategoryIdStr As Integer = 0
-                                For ii = i + 1 To PosLastFrontSlas
+                                For ii = i + 1 To PosLastFrontSlash
                                     If IsNumeric(Url.Substring(ii, 1)) Then
                                         CategoryIdStr = CategoryIdStr & Url.Substring(ii, 1)
                                     Else
@@ -102,7 +102,7 @@ Partial Public Class Enterprise
                                 ' Same digit accumulation and overflow rule as for the
                                 ' category id.
                                 Dim ThreadIdStr As Integer = 0
-                                For ii = i + 1 To PosLastFrontSlas
+                                For ii = i + 1 To PosLastFrontSlash
                                     If IsNumeric(Url.Substring(ii, 1)) Then
                                         ThreadIdStr = ThreadIdStr & Url.Substring(ii, 1)
                                     Else
@@ -121,7 +121,7 @@ Partial Public Class Enterprise
                     ' segment was found.
                     If PosFirstPageVarName <> 0 Then
                         Dim PageOfPaginationStr As String = ""
-                        For i = PosFirstPageVarName To PosLastFrontSlas - 1
+                        For i = PosFirstPageVarName To PosLastFrontSlash - 1
                             PageOfPaginationStr = PageOfPaginationStr & Url.Substring(i, 1)
                         Next
                         ' Text between "pg" and the last "/" that is not numeric, or is empty,
@@ -157,7 +157,7 @@ Partial Public Class Enterprise
                 ''' Builds ResultingUrl from the given URL with the variable of _UrlVariableType
                 ''' set to Value. ExtraString, when present, is appended as URL-safe text.
                 ''' </summary>
-                Public Sub New(ByVal CurrentUrlStrToApllyNameVarAndValueValue As String, ByVal _UrlVariableType As eUrlVariableType, ByVal Value As String, Optional ByVal ExtraString As String = Nothing, Optional ByVal _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, Optional ByVal LanguageId As String = Nothing, Optional ByVal CultureId As String = Nothing)
+                Public Sub New(ByVal CurrentUrl As String, ByVal _UrlVariableType As eUrlVariableType, ByVal Value As String, Optional ByVal ExtraString As String = Nothing, Optional ByVal _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, Optional ByVal LanguageId As String = Nothing, Optional ByVal CultureId As String = Nothing)
                     LanguageMode = _LanguageMode
                     UrlVariableType = _UrlVariableType
                     If LanguageMode = eUrlVirtualVariableLanguageMode.LanguageAndCulture Then
@@ -196,11 +196,11 @@ Partial Public Class Enterprise
                                     ExtraStringInUrlDelimiterStart = ""
                                     ExtraStringInUrlDelimiterEnd = ""
                                 End If
-                                Dim clearUrl1 As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrlStrToApllyNameVarAndValueValue, LanguageMode, LanguageId, CultureId)
+                                Dim ClearUrl As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrl, LanguageMode, LanguageId, CultureId)
                                 ' Only the formatted ExtraString is used in the URL. The raw
                                 ' value only decides which delimiters are chosen.
-                                Dim ExtraStringValid1 As String = Tools.FormatForUrlValid(ExtraString)
-                                ResultingUrl = AddVirtualVariableAndValueFromUrl(clearUrl1, Value, ExtraStringValid1, LanguageMode, LanguageId, CultureId)
+                                Dim ExtraStringValid As String = Tools.FormatForUrlValid(ExtraString)
+                                ResultingUrl = AddVirtualVariableAndValueFromUrl(ClearUrl, Value, ExtraStringValid, LanguageMode, LanguageId, CultureId)
                             Case eUrlVariableType.ThreadIdType
                                 NameInUrl = nThread
                                 NameInUrlDelimiterStart = ""
@@ -214,9 +214,9 @@ Partial Public Class Enterprise
                                     ExtraStringInUrlDelimiterStart = ""
                                     ExtraStringInUrlDelimiterEnd = ""
                                 End If
-                                Dim clearUrl2 As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrlStrToApllyNameVarAndValueValue, LanguageMode, LanguageId, CultureId)
-                                Dim ExtraStringValid2 As String = Tools.FormatForUrlValid(ExtraString)
-                                ResultingUrl = AddVirtualVariableAndValueFromUrl(clearUrl2, Value, ExtraStringValid2, LanguageMode, LanguageId, CultureId)
+                                Dim ClearUrl As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrl, LanguageMode, LanguageId, CultureId)
+                                Dim ExtraStringValid As String = Tools.FormatForUrlValid(ExtraString)
+                                ResultingUrl = AddVirtualVariableAndValueFromUrl(ClearUrl, Value, ExtraStringValid, LanguageMode, LanguageId, CultureId)
                             Case eUrlVariableType.PageOfPaginationIdType
                                 NameInUrl = nPageOfPagination
                                 NameInUrlDelimiterStart = ""
@@ -230,9 +230,9 @@ Partial Public Class Enterprise
                                     ExtraStringInUrlDelimiterStart = ""
                                     ExtraStringInUrlDelimiterEnd = ""
                                 End If
-                                Dim clearUrl3 As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrlStrToApllyNameVarAndValueValue, LanguageMode, LanguageId, CultureId)
-                                Dim ExtraStringValid3 As String = Tools.FormatForUrlValid(ExtraString)
-                                ResultingUrl = AddVirtualVariableAndValueFromUrl(clearUrl3, Value, ExtraStringValid3, LanguageMode, LanguageId, CultureId)
+                                Dim ClearUrl As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrl, LanguageMode, LanguageId, CultureId)
+                                Dim ExtraStringValid As String = Tools.FormatForUrlValid(ExtraString)
+                                ResultingUrl = AddVirtualVariableAndValueFromUrl(ClearUrl, Value, ExtraStringValid, LanguageMode, LanguageId, CultureId)
                         End Select
                     End If
                 End Sub

@@ -27,8 +27,8 @@ Partial Public Class Enterprise
                 Dim UploadType As HtmlInputHidden
                 Dim lnkControls_UPLOADS As LinkButton
                 Dim pnlControls_UPLOADS As Panel
-                Dim Label10 As Label
-                Dim Label11 As Label
+                Dim UploadPictureLabel As Label
+                Dim UploadPictureDetailsLabel As Label
                 Dim Throbber As Image
                 Dim AsyncFileUpload1 As AjaxControlToolkit.AsyncFileUpload
                 Dim mpeControls_UPLOADS As AjaxControlToolkit.ModalPopupExtender
@@ -223,17 +223,17 @@ Partial Public Class Enterprise
                     LoadingBgText.Attributes.Add("class", "LoadingBgText")
                     pnlControls_UPLOADS.Controls.Add(LoadingBgText)
                     pnlControls_UPLOADS.Controls.Add(LtlNewLineAndTab)
-                    Label10 = New Label()
-                    Label10.Attributes.Add("style", "font-size:17px;")
-                    Label10.Text = My.Resources.ResourceManager.GetString("Resources.Forum.UploadPicture")
-                    LoadingBgText.Controls.Add(Label10)
+                    UploadPictureLabel = New Label()
+                    UploadPictureLabel.Attributes.Add("style", "font-size:17px;")
+                    UploadPictureLabel.Text = My.Resources.ResourceManager.GetString("Resources.Forum.UploadPicture")
+                    LoadingBgText.Controls.Add(UploadPictureLabel)
                     LoadingBgText.Controls.Add(LtlNewLineAndTab)
                     Dim CloseLink As New Literal
                     CloseLink.Text = "<b onclick=$find('" + mpeControls_UPLOADS.ClientID + "').hide();>X</b>"
                     LoadingBgText.Controls.Add(CloseLink)
-                    Label11 = New Label()
-                    Label11.Text = My.Resources.ResourceManager.GetString("Resources.Forum.UploadPictureDetails")
-                    LoadingBgText.Controls.Add(Label11)
+                    UploadPictureDetailsLabel = New Label()
+                    UploadPictureDetailsLabel.Text = My.Resources.ResourceManager.GetString("Resources.Forum.UploadPictureDetails")
+                    LoadingBgText.Controls.Add(UploadPictureDetailsLabel)
                     LoadingBgText.Controls.Add(LtlNewLineAndTab)
                     ' Throbber's ID must equal AsyncFileUpload1.ThrobberID so the upload
                     ' control can show and hide this image during an upload.

@@ -15,7 +15,7 @@ Partial Public Class Enterprise
 				Public Function LoadLastPages(ByVal MaxItems As String, ByVal Order As String, ByVal SubItems As Boolean, ByVal DomainId As String, ByVal PathId As String, ByVal LanguageId As String, ByVal CultureId As String) As String
 
 					Dim R As DataRow
-					Dim R0 As String = Nothing
+					Dim LastPagesHtml As String = Nothing
 
 					' An empty MaxItems falls back to five items. MaxItems and Order must not
 					' be Nothing, since methods are called on both.
@@ -61,13 +61,13 @@ Partial Public Class Enterprise
 					QueryParameters.Add("@MaxItems|" & MaxItems.ToString() & "|System.Data.SqlDbType.Int")
 
 					Me.DT = Me.DataProvider.GetDataTable("[Pages.SelectForControlLastPages]", CommandType.StoredProcedure, Me.QueryParameters, True)
-					' R0 starts as Nothing, so a result with no rows returns Nothing rather
+					' LastPagesHtml starts as Nothing, so a result with no rows returns Nothing rather
 					' than an empty string.
 					For Each R In Me.DT.Rows
-						R0 &= "<a href='http://" & R("Link") & "'>" & R("Name") & "</a><hr/>" & R("Code") & "<br/><br/>"
+						LastPagesHtml &= "<a href='http://" & R("Link") & "'>" & R("Name") & "</a><hr/>" & R("Code") & "<br/><br/>"
 					Next
 
-					Return R0
+					Return LastPagesHtml
 
 				End Function
 

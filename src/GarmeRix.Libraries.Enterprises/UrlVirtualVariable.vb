@@ -17,7 +17,7 @@ Public Class UrlVirtualVariable
 
     End Sub
 
-    Public Sub New(CurrentUrlStrToApllyNameVarAndValueValue As String, _UrlVariableType As eUrlVariableType, _
+    Public Sub New(CurrentUrl As String, _UrlVariableType As eUrlVariableType, _
                    Value As String, _
                    Optional ExtraString As String = Nothing, _
                    Optional _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, _
@@ -57,7 +57,7 @@ Public Class UrlVirtualVariable
                     ' Removing before adding replaces an existing category segment instead of
                     ' adding a second one. Both calls read the delimiter properties set above, so
                     ' those assignments must come first.
-                    Dim TmpResultString As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrlStrToApllyNameVarAndValueValue, LanguageMode, LanguageId, CultureId)
+                    Dim TmpResultString As String = RemoveVirtualVariableAndValueFromUrl(CurrentUrl, LanguageMode, LanguageId, CultureId)
                     Dim FormattedExtraString As String = HTMLTools.FormatForUrlValid(ExtraString)
                     ResultingUrl = AddVirtualVariableAndValueFromUrl(TmpResultString, Value, FormattedExtraString, LanguageMode, LanguageId, CultureId)
             End Select
@@ -68,7 +68,6 @@ Public Class UrlVirtualVariable
                                                     Optional ByVal _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, _
                                                     Optional LanguageId As String = Nothing, Optional CultureId As String = Nothing) As String
 
-        Dim tmpurl As String = url
         Dim tmpResultString As String = ""
         Dim NameInUrlToSearch As String = NameInUrlDelimiterStart
         If NameInUrlToSearch = "" Then
@@ -78,28 +77,28 @@ Public Class UrlVirtualVariable
         ' The match is the first place "/"+NameInUrl occurs followed by a digit of its value, so a
         ' segment that only begins with NameInUrl, such as "/contact/" for "/c", stays. Only that
         ' first occurrence is removed.
-        Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(tmpurl, System.Text.RegularExpressions.Regex.Escape(NameInUrlToSearch) & "[0-9]")
+        Dim NameMatch As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(url, System.Text.RegularExpressions.Regex.Escape(NameInUrlToSearch) & "[0-9]")
         If NameMatch.Success Then
-            tmpResultString = tmpurl.Substring(0, NameMatch.Index)
+            tmpResultString = url.Substring(0, NameMatch.Index)
             If (NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart)) Then
                 If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") And (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
+                    tmpResultString += url.Substring(url.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
                 Else
                     ' With a title, everything up to the next "/" after the name is skipped.
                     ' "/shop/c12-red-shoes/page.aspx" becomes "/shop/page.aspx".
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length))
+                    tmpResultString += url.Substring(url.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length))
                 End If
             Else
                 If (ExtraStringInUrlDelimiterStart = Nothing Or ExtraStringInUrlDelimiterStart = "") And (ExtraStringInUrlDelimiterEnd = Nothing Or ExtraStringInUrlDelimiterEnd = "") Then
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
+                    tmpResultString += url.Substring(url.IndexOf(ValueInUrlDelimiter, NameMatch.Index + NameInUrlToSearch.Length))
                 Else
                     ' With a title, everything up to and including the ExtraStringInUrlDelimiterEnd
                     ' that AddVirtualVariableAndValueFromUrl appended after it is skipped.
-                    tmpResultString += tmpurl.Substring(tmpurl.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length) + ExtraStringInUrlDelimiterEnd.Length)
+                    tmpResultString += url.Substring(url.IndexOf(ExtraStringInUrlDelimiterEnd, NameMatch.Index + NameInUrlToSearch.Length) + ExtraStringInUrlDelimiterEnd.Length)
                 End If
             End If
         Else
-            tmpResultString = tmpurl
+            tmpResultString = url
         End If
         Return tmpResultString
     End Function
@@ -109,7 +108,6 @@ Public Class UrlVirtualVariable
                                                 Optional _LanguageMode As eUrlVirtualVariableLanguageMode = eUrlVirtualVariableLanguageMode.Language, _
                                                 Optional LanguageId As String = Nothing, Optional CultureId As String = Nothing) As String
 
-        Dim tmpurl As String = url
         Dim tmpResultString As String = ""
         If (IsNothing(ExtraStringInUrlDelimiterEnd) OrElse ExtraStringInUrlDelimiterEnd.Equals("")) AndAlso (Not IsNothing(ExtraStringInUrlDelimiterStart) AndAlso ExtraStringInUrlDelimiterEnd <> "") Then
         Else
@@ -117,19 +115,19 @@ Public Class UrlVirtualVariable
                 If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
                     ' The segment goes in after the last slash, and the file part is kept. Basic
                     ' mode, "/shop/page.aspx", value "12" gives "/shop/c12/page.aspx".
-                    tmpResultString = tmpurl.Substring(0, url.LastIndexOf("/") + 1) + NameInUrl + value + ValueInUrlDelimiter
-                    tmpResultString += tmpurl.Substring(url.LastIndexOf("/") + 1)
+                    tmpResultString = url.Substring(0, url.LastIndexOf("/") + 1) + NameInUrl + value + ValueInUrlDelimiter
+                    tmpResultString += url.Substring(url.LastIndexOf("/") + 1)
                 Else
-                    tmpResultString = tmpurl + NameInUrlDelimiterStart + NameInUrl + value + ValueInUrlDelimiter
+                    tmpResultString = url + NameInUrlDelimiterStart + NameInUrl + value + ValueInUrlDelimiter
                 End If
             Else
                 If NameInUrlDelimiterStart = "" Or IsNothing(NameInUrlDelimiterStart) Then
                     ' Unlike the branch above, nothing after the last slash is kept. Basic mode,
                     ' "/shop/page.aspx", value "12", title "red-shoes" gives
                     ' "/shop/c12-red-shoes/".
-                    tmpResultString = tmpurl.Substring(0, url.LastIndexOf("/") + 1) + NameInUrl + value + ValueInUrlDelimiter + ExtraString + ExtraStringInUrlDelimiterEnd
+                    tmpResultString = url.Substring(0, url.LastIndexOf("/") + 1) + NameInUrl + value + ValueInUrlDelimiter + ExtraString + ExtraStringInUrlDelimiterEnd
                 Else
-                    tmpResultString = tmpurl + NameInUrlDelimiterStart + NameInUrl + value + ValueInUrlDelimiter + ExtraString + ExtraStringInUrlDelimiterEnd
+                    tmpResultString = url + NameInUrlDelimiterStart + NameInUrl + value + ValueInUrlDelimiter + ExtraString + ExtraStringInUrlDelimiterEnd
                 End If
             End If
         End If

@@ -86,15 +86,15 @@ Public Class VirtualProvider
 
             Dim Lang As String = Nothing
             Dim LanguageId As String = Nothing
-            Dim DefaultLanguageId As String() = HttpContext.Current.Request.UserLanguages
+            Dim UserLanguages As String() = HttpContext.Current.Request.UserLanguages
             ' The first Accept-Language entry is used. Without one, LanguageId and Lang stay
             ' Nothing and the page comes in the domain's default language.
-            Dim LanguageIdSingleDefaultLanguageId As String = If(IsNothing(DefaultLanguageId), Nothing, DefaultLanguageId(0).ToLowerInvariant.Trim)
+            Dim FirstUserLanguage As String = If(IsNothing(UserLanguages), Nothing, UserLanguages(0).ToLowerInvariant.Trim)
 
             ' LanguageId is always Nothing at this point, so it always comes from the browser
             ' language.
             If IsNothing(LanguageId) Then
-                LanguageId = LanguageIdSingleDefaultLanguageId
+                LanguageId = FirstUserLanguage
             End If
             If Not IsNothing(LanguageId) AndAlso Not LanguageId.Contains("-") Then
                 ' A bare code is doubled, so "en" becomes "en-EN".
@@ -120,19 +120,19 @@ Public Class VirtualProvider
             DirToFind = DirToFind.Substring(DirToFind.IndexOf("/"), (DirToFind.LastIndexOf("/")) - DirToFind.IndexOf("/") + 1 + 0)
 
             ' Ponemos el nombre del fichero
-            Dim FileTtoFind As String = VirPath.Substring(VirPath.LastIndexOf("/") + 1)
+            Dim FileToFind As String = VirPath.Substring(VirPath.LastIndexOf("/") + 1)
             ' Check ".html" before ".htm" so "list.html" is not cut to "list.htm". Anything after
             ' the extension is dropped, so "list.html;x" becomes "list.html".
-            If FileTtoFind.Contains(".html") Then
-                FileTtoFind = FileTtoFind.Substring(0, FileTtoFind.IndexOf(".html")) & ".html"
+            If FileToFind.Contains(".html") Then
+                FileToFind = FileToFind.Substring(0, FileToFind.IndexOf(".html")) & ".html"
             Else
 
 
-                If FileTtoFind.Contains(".htm") Then
-                    FileTtoFind = FileTtoFind.Substring(0, FileTtoFind.IndexOf(".htm")) & ".htm"
+                If FileToFind.Contains(".htm") Then
+                    FileToFind = FileToFind.Substring(0, FileToFind.IndexOf(".htm")) & ".htm"
                 Else
-                    If FileTtoFind.Contains(".aspx") Then
-                        FileTtoFind = FileTtoFind.Substring(0, FileTtoFind.IndexOf(".aspx")) & ".aspx"
+                    If FileToFind.Contains(".aspx") Then
+                        FileToFind = FileToFind.Substring(0, FileToFind.IndexOf(".aspx")) & ".aspx"
                     End If
                 End If
 
@@ -142,7 +142,7 @@ Public Class VirtualProvider
 
 
 
-            Dim Page As New Enterprises.Enterprise.Domain.Page.Language(SubDomain, DirToFind, FileTtoFind, Lang, LanguageId)
+            Dim Page As New Enterprises.Enterprise.Domain.Page.Language(SubDomain, DirToFind, FileToFind, Lang, LanguageId)
             If Not IsNothing(Page.RedirectTo) Then
                 ' RedirectCultureId must be set whenever RedirectTo is.
                 If Page.RedirectCultureId.ToUpper = "ALL" Then
@@ -157,7 +157,7 @@ Public Class VirtualProvider
                     Else
                         ' The file name is compared case-insensitively. A match renders the stored
                         ' page in place, and anything else redirects.
-                        If Page.FileName.ToLower = FileTtoFind.ToLower Then
+                        If Page.FileName.ToLower = FileToFind.ToLower Then
                             ' The store holds line breaks as the literal text "vbcrlf", which is
                             ' turned back into CR LF here. Without a browser language, the
                             ' controls take the page's own language and culture.

@@ -229,8 +229,8 @@ Public Class User
                 Dim RowUserId As Integer = DR("UserId")
                 Dim RowDomainId As Integer = DR("DomainId")
                 Dim _UserTypeId As Object = IIf(IsDBNull(DR("UserTypeId")), Nothing, DR("UserTypeId"))
-                Dim Du As New Domain(RowUserId, RowDomainId, _UserTypeId)
-                Me.Add(Du)
+                Dim UserDomain As New Domain(RowUserId, RowDomainId, _UserTypeId)
+                Me.Add(UserDomain)
             Next
         End Sub
 
