@@ -36,15 +36,15 @@ Public Class DataProvider
     Public Sub New()
         Dim strDatabaseVersion As String
         Dim strVersion As String = DataProviderDefaultConfiguration.GetConfig.Version
-        Select Case strVersion.ToString.Split(".").Length - 1
+        Select Case strVersion.Split(".").Length - 1
             Case 0
-                Me.Version = New System.Version(strVersion.ToString.Split(".")(0), 0, 0, 0) 'd.m.0.0
+                Me.Version = New System.Version(strVersion.Split(".")(0), 0, 0, 0) 'd.m.0.0
             Case 1
-                Me.Version = New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), 0, 0)
+                Me.Version = New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), 0, 0)
             Case 2
-                Me.Version = New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), strVersion.ToString.Split(".")(2), 0)
+                Me.Version = New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), strVersion.Split(".")(2), 0)
             Case 3
-                Me.Version = New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), strVersion.ToString.Split(".")(2), strVersion.ToString.Split(".")(3))
+                Me.Version = New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), strVersion.Split(".")(2), strVersion.Split(".")(3))
             Case Else
                 Me.Version = New System.Version(1, 0, 0, 0) 'm.0.0.0
         End Select
@@ -52,15 +52,15 @@ Public Class DataProvider
         strDatabaseVersion = DataProviderDefaultConfiguration.GetConfig.DatabaseVersion
         ' When no database version is configured, DatabaseVersion stays Nothing.
         If Not String.IsNullOrEmpty(strDatabaseVersion) Then
-            Select Case strDatabaseVersion.ToString.Split(".").Length - 1
+            Select Case strDatabaseVersion.Split(".").Length - 1
                 Case 0
-                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.ToString.Split(".")(0), 0, 0, 0) 'd.m.0.0
+                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.Split(".")(0), 0, 0, 0) 'd.m.0.0
                 Case 1
-                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.ToString.Split(".")(0), strDatabaseVersion.ToString.Split(".")(1), 0, 0)
+                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.Split(".")(0), strDatabaseVersion.Split(".")(1), 0, 0)
                 Case 2
-                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.ToString.Split(".")(0), strDatabaseVersion.ToString.Split(".")(1), strDatabaseVersion.ToString.Split(".")(2), 0)
+                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.Split(".")(0), strDatabaseVersion.Split(".")(1), strDatabaseVersion.Split(".")(2), 0)
                 Case 3
-                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.ToString.Split(".")(0), strDatabaseVersion.ToString.Split(".")(1), strDatabaseVersion.ToString.Split(".")(2), strDatabaseVersion.ToString.Split(".")(3))
+                    Me.DatabaseVersion = New System.Version(strDatabaseVersion.Split(".")(0), strDatabaseVersion.Split(".")(1), strDatabaseVersion.Split(".")(2), strDatabaseVersion.Split(".")(3))
                 Case Else
                     Me.DatabaseVersion = New System.Version(1, 0, 0, 0) 'm.0.0.0
             End Select
@@ -267,15 +267,15 @@ Public Class DataProvider
 
 #Region "Private Methods"
     Private Function CType_StringTo_Version(ByVal strVersion As String) As System.Version
-        Select Case strVersion.ToString.Split(".").Length - 1
+        Select Case strVersion.Split(".").Length - 1
             Case 0
-                Return New System.Version(strVersion.ToString.Split(".")(0), 0, 0, 0) 'd.m.0.0
+                Return New System.Version(strVersion.Split(".")(0), 0, 0, 0) 'd.m.0.0
             Case 1
-                Return New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), 0, 0)
+                Return New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), 0, 0)
             Case 2
-                Return New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), strVersion.ToString.Split(".")(2), 0)
+                Return New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), strVersion.Split(".")(2), 0)
             Case 3
-                Return New System.Version(strVersion.ToString.Split(".")(0), strVersion.ToString.Split(".")(1), strVersion.ToString.Split(".")(2), strVersion.ToString.Split(".")(3))
+                Return New System.Version(strVersion.Split(".")(0), strVersion.Split(".")(1), strVersion.Split(".")(2), strVersion.Split(".")(3))
             Case Else
                 Return New System.Version(1, 0, 0, 0) 'm.0.0.0
         End Select

@@ -53,7 +53,7 @@ Partial Public Class Enterprise
                     ' A Nothing LanguageId or CultureId leaves that parameter out of the
                     ' procedure call.
                     If Not (IsNothing(LanguageId)) Then
-                        QueryParameters.Add("@LanguageId|" & LanguageId.ToString & "|System.Data.SqlDbType.NChar")
+                        QueryParameters.Add("@LanguageId|" & LanguageId & "|System.Data.SqlDbType.NChar")
                     End If
 
                     If Not (IsNothing(CultureId)) Then
@@ -196,7 +196,6 @@ Partial Public Class Enterprise
                                     FullCode = Code
                                 End If
 
-                            Dim Render As New [Page].Render
                             ' AddCss receives the constructor's LanguageId and CultureId
                             ' arguments. Where an argument is Nothing, it receives the value
                             ' read from the row into Me instead.
@@ -313,7 +312,6 @@ Partial Public Class Enterprise
                     Dim tcode As String = FullPageCode 'ceación del código de retorno
 
                     Dim GarmeRixStartTag = "<!--<GarmeRix:Menu"
-                    Dim GarmeRixStartInternal = "<!--GarmeRix:Ctrls:Menu:Items:Start-->"
                     Dim GarmeRixEndInternal = "<!--GarmeRix:Ctrls:Menu:Items:End-->"
 
 
@@ -326,10 +324,9 @@ Partial Public Class Enterprise
                     Dim GarmeRixAttIStyleCFlag = "istyleC="""
                     Dim GarmeRixAttIStyleDFlag = "istyleD="""
 
-                    Dim GarmeRixStart = "<!--GarmeRix:Ctrls:Menu:Items:Start-->"
                     Dim GarmeRixEnd = "<!--GarmeRix:Ctrls:Menu:Items:End-->"
 
-                    Dim regex As New System.Text.RegularExpressions.Regex(GarmeRixStartTag & "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    Dim regex As New System.Text.RegularExpressions.Regex(GarmeRixStartTag, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     Dim matches As System.Text.RegularExpressions.MatchCollection
                     Dim totalmatches As Integer
                     matches = regex.Matches(tcode)
@@ -394,7 +391,7 @@ Partial Public Class Enterprise
                             Dim wInternalCode As String = tcode.Substring(wInsStart, wInsEnd - wInsStart)
                             ' wInternalCode runs from the start tag up to, but not including,
                             ' the Items:End marker, so that marker stays in tcode for the
-                            ' search at 364. Replace swaps every occurrence of the same text,
+                            ' search for the next control. Replace swaps every occurrence of the same text,
                             ' so identical controls are all filled in one pass. GetPages,
                             ' GetPosts and SubItems are passed as strings to Boolean
                             ' parameters, so they must be text VB converts to Boolean, such as
@@ -449,7 +446,7 @@ Partial Public Class Enterprise
                         QueryParameters.Add("@GetPages|" & GetPages & "|System.Data.SqlDbType.Bit")
                         QueryParameters.Add("@GetPosts|" & GetPosts & "|System.Data.SqlDbType.Bit")
                         QueryParameters.Add("@SubItems|" & SubItems & "|System.Data.SqlDbType.Bit")
-                        QueryParameters.Add("@MaxItems|" & MaxItems.ToString & "|System.Data.SqlDbType.Int")
+                        QueryParameters.Add("@MaxItems|" & MaxItems & "|System.Data.SqlDbType.Int")
                         QueryParameters.Add("@Order|" & Order1 & "|System.Data.SqlDbType.NVarChar|64")
                         QueryParameters.Add("@Order2|" & Order2 & "|System.Data.SqlDbType.NVarChar|64")
 
@@ -529,7 +526,6 @@ Partial Public Class Enterprise
                     Dim tcode As String = FullPageCode 'ceación del código de retorno
 
                     Dim GarmeRixStartTag = "<!--<GarmeRix:LastPages"
-                    Dim GarmeRixStartInternal = "<!--GarmeRix:Ctrls:LastPages:Items:Start-->"
                     Dim GarmeRixEndInternal = "<!--GarmeRix:Ctrls:LastPages:Items:End-->"
 
 
@@ -539,10 +535,9 @@ Partial Public Class Enterprise
                     Dim GarmeRixAttOrderFlag = "order="""
                     Dim GarmeRixAttSubItemsFlag = "subitems="""
 
-                    Dim GarmeRixStart = "<!--GarmeRix:Ctrls:LastPages:Items:Start-->"
                     Dim GarmeRixEnd = "<!--GarmeRix:Ctrls:LastPages:Items:End-->"
 
-                    Dim regex As New System.Text.RegularExpressions.Regex(GarmeRixStartTag & "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    Dim regex As New System.Text.RegularExpressions.Regex(GarmeRixStartTag, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     Dim matches As System.Text.RegularExpressions.MatchCollection
                     Dim totalmatches As Integer
                     matches = regex.Matches(tcode)
@@ -575,7 +570,7 @@ Partial Public Class Enterprise
                         'InternalCode = aquí tenemos todo el código GarmeRix de el control actual.
                         Dim wInsStart As Integer = tcode.IndexOf(GarmeRixStartTag, StartDetected)
                         ' As in RenderMenu, the Items:End marker is left in tcode so the next
-                        ' search at 515 can find it. Equal control texts are all replaced by
+                        ' search for the next control finds it. Equal control texts are all replaced by
                         ' the one Replace call.
                         Dim wInsEnd As Integer = tcode.IndexOf(GarmeRixEndInternal, wInsStart + GarmeRixStartTag.Length)
 

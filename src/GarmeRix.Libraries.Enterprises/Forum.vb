@@ -105,8 +105,8 @@ Partial Public Class Enterprise
                                 ' comma shifts every later pair. For example, ids "3,7" with
                                 ' names "A,B" give two items: text A with value 3, and text B
                                 ' with value 7.
-                                For AuxInt = 0 To CInt(ModeratorsRow("ModeratorsIds").ToString.Split(CChar(",")).Count - 1)
-                                    ListModeratorsIds.Add(New ListItem(Text:=ModeratorsRow("Moderators").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("ModeratorsIds").ToString.Split(CChar(","))(AuxInt)))
+                                For AuxInt = 0 To ModeratorsRow("ModeratorsIds").ToString.Split(","c).Count - 1
+                                    ListModeratorsIds.Add(New ListItem(Text:=ModeratorsRow("Moderators").ToString.Split(","c)(AuxInt), Value:=ModeratorsRow("ModeratorsIds").ToString.Split(","c)(AuxInt)))
                                 Next
 
                             End If
@@ -115,8 +115,8 @@ Partial Public Class Enterprise
 
                                 ' This follows the same positional pairing rule as the
                                 ' moderators above, here for the per-language columns.
-                                For AuxInt = 0 To CInt(ModeratorsRow("ModeratorsPerLanguageIds").ToString.Split(CChar(",")).Count - 1)
-                                    ListModeratorsPerLanguageIds.Add(New ListItem(Text:=ModeratorsRow("ModeratorsPerLanguage").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("ModeratorsPerLanguageIds").ToString.Split(CChar(","))(AuxInt)))
+                                For AuxInt = 0 To ModeratorsRow("ModeratorsPerLanguageIds").ToString.Split(","c).Count - 1
+                                    ListModeratorsPerLanguageIds.Add(New ListItem(Text:=ModeratorsRow("ModeratorsPerLanguage").ToString.Split(","c)(AuxInt), Value:=ModeratorsRow("ModeratorsPerLanguageIds").ToString.Split(","c)(AuxInt)))
                                 Next
 
                             End If
@@ -125,16 +125,16 @@ Partial Public Class Enterprise
 
                                 ' The user-type ids and user-type names must have equal comma
                                 ' counts for the same reason.
-                                For AuxInt = 0 To CInt(ModeratorsRow("WritePermissionsUserTypesIds").ToString.Split(CChar(",")).Count - 1)
-                                    HaveWritePermissionsUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsUserTypes").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("WritePermissionsUserTypesIds").ToString.Split(CChar(","))(AuxInt)))
+                                For AuxInt = 0 To ModeratorsRow("WritePermissionsUserTypesIds").ToString.Split(","c).Count - 1
+                                    HaveWritePermissionsUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsUserTypes").ToString.Split(","c)(AuxInt), Value:=ModeratorsRow("WritePermissionsUserTypesIds").ToString.Split(","c)(AuxInt)))
                                 Next
 
                             End If
 
                             If Not IsDBNull(ModeratorsRow("WritePermissionsPerLanguageUserTypesIds")) Then
 
-                                For AuxInt = 0 To CInt(ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(",")).Count - 1)
-                                    HaveWritePermissionsPerLanguageUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsPerLanguageUserTypes").ToString.Split(CChar(","))(AuxInt), Value:=ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(CChar(","))(AuxInt)))
+                                For AuxInt = 0 To ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(","c).Count - 1
+                                    HaveWritePermissionsPerLanguageUserTypes.Add(New ListItem(Text:=ModeratorsRow("WritePermissionsPerLanguageUserTypes").ToString.Split(","c)(AuxInt), Value:=ModeratorsRow("WritePermissionsPerLanguageUserTypesIds").ToString.Split(","c)(AuxInt)))
                                 Next
 
                             End If

@@ -267,8 +267,8 @@ Partial Public Class Enterprise
                             ' position. For example, HWs "Admins,Members" with HWsIds "1,3"
                             ' gives the items ("Admins","1") and ("Members","3"). HWs needs at
                             ' least as many entries as HWsIds, or the index runs past its end.
-                            For i As Integer = 0 To ((((DR("HWsIds").ToString).Split(",")).Count - 1))
-                                LI = New System.Web.UI.WebControls.ListItem((DR("HWs").ToString.Split(",")(i)), (DR("HWsIds").ToString.Split(",")(i)))
+                            For i As Integer = 0 To DR("HWsIds").ToString.Split(",").Count - 1
+                                LI = New System.Web.UI.WebControls.ListItem(DR("HWs").ToString.Split(",")(i), DR("HWsIds").ToString.Split(",")(i))
                                 Me.HaveWritePermissionsUserTypes.Add(LI)
                             Next
                         End If
@@ -369,7 +369,7 @@ Partial Public Class Enterprise
                         ' The culture is built from the language id alone, so LanguageId must
                         ' be a name CultureInfo accepts, or this throws. For example, "fr"
                         ' gives the text "français|fr", with CultureId as the value.
-                        CI = (New System.Globalization.CultureInfo(CStr(DR("LanguageId"))))
+                        CI = New System.Globalization.CultureInfo(CStr(DR("LanguageId")))
                         LI.Add(New System.Web.UI.WebControls.ListItem(CI.NativeName & "|" & DR("LanguageId"), DR("CultureId")))
                     Next
 

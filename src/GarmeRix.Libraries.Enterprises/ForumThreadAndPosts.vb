@@ -810,27 +810,26 @@ Partial Public Class Enterprise
                             For Each dr As DataRow In dt.Rows
 
                                 ' The thread title comes from the ThreadLanguageName column. A
-                                ' DBNull PostIdToReply becomes 0. DomainId, ForumId and
-                                ' CategoryId are read as text and then converted to Integer.
-                                Post = New Enterprise.Domain.Forum.Category.Thread.Post(CType(CType(dr.Item("DomainId"), String), Integer), _
-                                                                                        CType(CType(dr.Item("ForumId"), String), Integer), _
-                                                                                        CType(CType(dr.Item("CategoryId"), String), Integer), _
+                                ' DBNull PostIdToReply becomes 0.
+                                Post = New Enterprise.Domain.Forum.Category.Thread.Post(CType(dr.Item("DomainId"), Integer), _
+                                                                                        CType(dr.Item("ForumId"), Integer), _
+                                                                                        CType(dr.Item("CategoryId"), Integer), _
                                                                                         ThreadId, _
                                                                                         CType(dr.Item("ThreadLanguageName"), String), _
                                                                                         CType(dr.Item("MetaKeywords"), String), _
                                                                                         CType(dr.Item("LanguageId"), String), _
                                                                                         CType(dr.Item("CultureId"), String), _
-                                                                                        CType(If(IsDBNull(dr.Item("CreatorId")), _
-                                                                                        Nothing, CType(dr.Item("CreatorId"), Integer)), Nullable(Of Integer)), _
-                                                                                        CType(If(IsDBNull(dr.Item("Creator")), _
-                                                                                        Nothing, CType(dr.Item("Creator"), String)), String), _
+                                                                                        If(IsDBNull(dr.Item("CreatorId")), _
+                                                                                        Nothing, CType(dr.Item("CreatorId"), Integer)), _
+                                                                                        If(IsDBNull(dr.Item("Creator")), _
+                                                                                        Nothing, CType(dr.Item("Creator"), String)), _
                                                                                         CType(dr.Item("PostId"), Integer), _
                                                                                         CType(dr.Item("Post"), String), _
                                                                                         CType(dr.Item("DateCreated"), Date), _
                                                                                         CType(dr.Item("DateCreated"), Date), _
                                                                                         CType(IIf(IsDBNull(dr.Item("IP")), Nothing, dr.Item("IP")), String), _
                                                                                         9, _
-                                                                                        CType(If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
+                                                                                        If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)))
                                 Me.Add(Post)
                             Next
 
@@ -875,9 +874,9 @@ Partial Public Class Enterprise
                                 ' keywords, and with no creator, so CreatorId reads 0 and
                                 ' Creator is Nothing. The thread id comes from the argument,
                                 ' not from the row.
-                                Post = New Enterprise.Domain.Forum.Category.Thread.Post(CType(CType(dr.Item("DomainId"), String), Integer), _
-                                                                                       CType(CType(dr.Item("ForumId"), String), Integer), _
-                                                                                       CType(CType(dr.Item("CategoryId"), String), Integer), _
+                                Post = New Enterprise.Domain.Forum.Category.Thread.Post(CType(dr.Item("DomainId"), Integer), _
+                                                                                       CType(dr.Item("ForumId"), Integer), _
+                                                                                       CType(dr.Item("CategoryId"), Integer), _
                                                                                        ThreadId, _
                                                                                        "", _
                                                                                        "", _
@@ -891,7 +890,7 @@ Partial Public Class Enterprise
                                                                                        CType(dr.Item("DateCreated"), Date), _
                                                                                        CType(IIf(IsDBNull(dr.Item("IP")), Nothing, dr.Item("IP")), String), _
                                                                                        0, _
-                                                                                       CType(If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)), Integer))
+                                                                                       If(IsDBNull(dr.Item("PostIdToReply")), 0, CType(dr.Item("PostIdToReply"), Integer)))
                                 Me.Add(Post)
                             Next
                         End Sub

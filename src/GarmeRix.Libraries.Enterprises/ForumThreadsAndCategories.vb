@@ -685,7 +685,7 @@ Partial Public Class Enterprise
                         ' The forum is taken from the first category only, so the list must
                         ' hold at least one item. An empty Categories throws here. The other
                         ' categories are never read.
-                        oCategory = CType(Categories(0), Category)
+                        oCategory = Categories(0)
 
                         xParams.Add("@ForumId|" & oCategory.ForumId & "|System.Data.SqlDbType.Int")
                         ' Nothing and "" are treated the same, and neither adds the parameter.

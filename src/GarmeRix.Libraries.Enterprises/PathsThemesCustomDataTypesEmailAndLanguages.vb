@@ -36,8 +36,8 @@ Partial Public Class Enterprise
 
 					Else
 
-						If Order.ToString.ToLower.Contains("b") Then Posts = True
-						If Order.ToString.ToLower.Contains("w") Then Pages = True
+						If Order.ToLower.Contains("b") Then Posts = True
+						If Order.ToLower.Contains("w") Then Pages = True
 
 					End If
 
@@ -58,7 +58,7 @@ Partial Public Class Enterprise
 					QueryParameters.Add("@GetPages|" & Pages & "|System.Data.SqlDbType.Bit")
 					QueryParameters.Add("@GetPosts|" & Posts & "|System.Data.SqlDbType.Bit")
 					QueryParameters.Add("@SubItems|" & SubItems & "|System.Data.SqlDbType.Bit")
-					QueryParameters.Add("@MaxItems|" & MaxItems.ToString() & "|System.Data.SqlDbType.Int")
+					QueryParameters.Add("@MaxItems|" & MaxItems & "|System.Data.SqlDbType.Int")
 
 					Me.DT = Me.DataProvider.GetDataTable("[Pages.SelectForControlLastPages]", CommandType.StoredProcedure, Me.QueryParameters, True)
 					' LastPagesHtml starts as Nothing, so a result with no rows returns Nothing rather

@@ -80,9 +80,6 @@ Public Class VirtualProvider
         End Function
 
         Public Function GetPageContent(ByVal VirPath As String) As String
-            Dim LReturn As String = ""
-            LReturn &= "<br/>:" & VirPath
-            LReturn &= "<br/>:" & HttpContext.Current.Request.ServerVariables("SERVER_NAME")
 
             Dim Lang As String = Nothing
             Dim LanguageId As String = Nothing
@@ -117,7 +114,7 @@ Public Class VirtualProvider
             Dim DirToFind As String = VirPath.Replace("www.", "")
             DirToFind = DirToFind.Replace("http://", "")
             DirToFind = DirToFind.Replace(":80", "")
-            DirToFind = DirToFind.Substring(DirToFind.IndexOf("/"), (DirToFind.LastIndexOf("/")) - DirToFind.IndexOf("/") + 1 + 0)
+            DirToFind = DirToFind.Substring(DirToFind.IndexOf("/"), DirToFind.LastIndexOf("/") - DirToFind.IndexOf("/") + 1)
 
             ' Ponemos el nombre del fichero
             Dim FileToFind As String = VirPath.Substring(VirPath.LastIndexOf("/") + 1)
@@ -171,7 +168,6 @@ Public Class VirtualProvider
                 End If
             Else
                 ' OK
-                LReturn &= "<BR/><BR/><HR/>" & Page.FullCode.Replace("vbcrlf", vbCrLf)
                 Return Page.FullCode.Replace("vbcrlf", vbCrLf)
             End If
             ' This is reached for a redirect culture other than "ALL". Response.End stops the
@@ -186,7 +182,7 @@ Public Class VirtualProvider
             If VirPath.Contains("cssid") Then
                 ' The 6 is the length of "cssid=". For example, "/s.css?cssid=12" gives "12", and
                 ' everything to the end of the path is taken.
-                Dim pos As Integer = (VirPath.IndexOf("cssid=")) + 6
+                Dim pos As Integer = VirPath.IndexOf("cssid=") + 6
                 Dim IdParam As String = VirPath.Substring(pos, VirPath.Length - pos)
                 Dim cs As New Enterprises.Enterprise.Css(IdParam)
                 Result = cs.StyleSheet
@@ -301,7 +297,6 @@ Public Class VirtualProvider
         ''' <param name="VirtualPath">Current VirtualPath for Request</param> 
         ''' <returns></returns> 
         Private Function IsPathVirtual(ByVal VirtualPath As String) As Boolean
-            Dim tempPath As String = System.Web.VirtualPathUtility.ToAppRelative(VirtualPath)
             Try
 
                 ' Only a path that maps without error and has no file on disk counts as virtual. A
@@ -330,8 +325,6 @@ Public Class VirtualProvider
             ' provider.
             Dim SearchOnDb As Boolean = False
             If SearchOnDb Then
-                Dim VirFile = DirectCast(GetFile(VirtualPath), _VirtualFile)
-
                 If System.IO.File.Exists(System.Web.HttpContext.Current.Server.MapPath(VirtualPath)) Then
                     Return Previous.FileExists(VirtualPath)
                 End If
@@ -350,7 +343,6 @@ Public Class VirtualProvider
             ' A virtual directory is always reported as existing, whether or not the store holds
             ' it.
             If IsPathVirtual(VirtualDir) Then
-                Dim dir = DirectCast(GetDirectory(VirtualDir), _VirtualDirectory)
                 Return True
             Else
                 Return Previous.DirectoryExists(VirtualDir)
