@@ -176,8 +176,8 @@ Partial Public Class Enterprise
                                         FullCode = Code
                                     Else
                                         Me.Theme = tableDT.Rows(0).Item("Theme")
-                                        Dim tl As New Theme.Language(Me.DomainId, Me.PathId, Me.LanguageId, Me.CultureId)
-                                        Dim FullTHCode As String = tl.Code
+                                        Dim ThemeLanguage As New Theme.Language(Me.DomainId, Me.PathId, Me.LanguageId, Me.CultureId)
+                                        Dim FullTHCode As String = ThemeLanguage.Code
 
                                         Dim PBodyS As Integer = FullTHCode.IndexOf("<!--GarmeRix:BodyStart-->")
                                         Dim PBodyE As Integer = FullTHCode.IndexOf("<!--GarmeRix:BodyEnd-->")

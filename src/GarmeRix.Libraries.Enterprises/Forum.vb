@@ -311,7 +311,7 @@ Partial Public Class Enterprise
                 Const UseJSTables As Boolean = False
                 Const AllowAnonymousThreads As Boolean = True
                 Const AllowAnonymousPosts As Boolean = True
-                Const AnnymousAllowsRating As Boolean = True
+                Const AnonymousAllowsRating As Boolean = True
                 Const AllowSubmitThreadsLanguages As Boolean = True
                 Const AllowSubmitThreadsCultures As Boolean = True
                 Const AllowSubmitPostsLanguages As Boolean = True

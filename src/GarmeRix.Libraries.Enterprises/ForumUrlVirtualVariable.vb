@@ -49,7 +49,7 @@ Partial Public Class Enterprise
                     Dim PosLastFrontSlash As Integer = Url.LastIndexOf("/")
                     Dim PosFirstForumActionName As Integer = 0
                     Dim PosFirstPageVarName As Integer = 0
-                    Dim PosFirstNumberInNumericId As Integer = 0
+                    Dim PosAfterNumericId As Integer = 0
 
                     ' Keeps the last "/" before the final one that does not start "/pg". In
                     ' the example above that is the slash before "c12", so "forum" is never
@@ -77,23 +77,23 @@ Partial Public Class Enterprise
                         If Url.Substring(i, 1) = nCategory Then
                             If IsNumeric(Url.Substring(i + 1, 1)) Then
                                 ActionRequested = eForumAction.Threads
-                                ' CategoryIdStr is an Integer. Each step concatenates the
+                                ' ParsedCategoryId is an Integer. Each step concatenates the
                                 ' digit as text and converts the result back, so "1" then "2"
                                 ' gives 12. More digits than an Integer can hold raise an
                                 ' OverflowException.
-                                Dim CategoryIdStr As Integer = 0
+                                Dim ParsedCategoryId As Integer = 0
                                 For ii = i + 1 To PosLastFrontSlash
                                     If IsNumeric(Url.Substring(ii, 1)) Then
-                                        CategoryIdStr = CategoryIdStr & Url.Substring(ii, 1)
+                                        ParsedCategoryId = ParsedCategoryId & Url.Substring(ii, 1)
                                     Else
                                         ' Set to the first non-digit after the id. The
                                         ' description is taken from there to the end of Url.
-                                        PosFirstNumberInNumericId = ii
+                                        PosAfterNumericId = ii
                                         Exit For
                                     End If
                                 Next
-                                RequestedCategoryId = CategoryIdStr
-                                RequestedDescription = Url.Substring(PosFirstNumberInNumericId, (Url.Length - PosFirstNumberInNumericId))
+                                RequestedCategoryId = ParsedCategoryId
+                                RequestedDescription = Url.Substring(PosAfterNumericId, Url.Length - PosAfterNumericId)
                                 Exit For
                             End If
                         ElseIf Url.Substring(i, 1) = nThread Then
@@ -101,17 +101,17 @@ Partial Public Class Enterprise
                                 ActionRequested = eForumAction.Posts
                                 ' Same digit accumulation and overflow rule as for the
                                 ' category id.
-                                Dim ThreadIdStr As Integer = 0
+                                Dim ParsedThreadId As Integer = 0
                                 For ii = i + 1 To PosLastFrontSlash
                                     If IsNumeric(Url.Substring(ii, 1)) Then
-                                        ThreadIdStr = ThreadIdStr & Url.Substring(ii, 1)
+                                        ParsedThreadId = ParsedThreadId & Url.Substring(ii, 1)
                                     Else
-                                        PosFirstNumberInNumericId = ii
+                                        PosAfterNumericId = ii
                                         Exit For
                                     End If
                                 Next
-                                RequestedThreadId = ThreadIdStr
-                                RequestedDescription = Url.Substring(PosFirstNumberInNumericId, (Url.Length - PosFirstNumberInNumericId))
+                                RequestedThreadId = ParsedThreadId
+                                RequestedDescription = Url.Substring(PosAfterNumericId, Url.Length - PosAfterNumericId)
                                 Exit For
                             End If
                         End If
