@@ -340,43 +340,43 @@ Partial Public Class Enterprise
 
                         'GetPages
                         Dim wInit As Integer = tcode.IndexOf(GarmeRixAttGetPagesFlag, StartDetected) + GarmeRixAttGetPagesFlag.Length
-                        Dim [wEnd] As Integer = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttGetPagesFlag, StartDetected) + GarmeRixAttGetPagesFlag.Length)
-                        Dim GetPages As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        Dim wClose As Integer = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttGetPagesFlag, StartDetected) + GarmeRixAttGetPagesFlag.Length)
+                        Dim GetPages As String = tcode.Substring(wInit, wClose - wInit)
 
                         'GetPosts
                         wInit = tcode.IndexOf(GarmeRixAttGetPostsFlag, StartDetected) + GarmeRixAttGetPostsFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttGetPostsFlag, StartDetected) + GarmeRixAttGetPostsFlag.Length)
-                        Dim GetPosts As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttGetPostsFlag, StartDetected) + GarmeRixAttGetPostsFlag.Length)
+                        Dim GetPosts As String = tcode.Substring(wInit, wClose - wInit)
 
                         'MaxItems
                         wInit = tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length)
-                        Dim MaxItems As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length)
+                        Dim MaxItems As String = tcode.Substring(wInit, wClose - wInit)
 
                         'Order
                         wInit = tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length)
-                        Dim Order As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length)
+                        Dim Order As String = tcode.Substring(wInit, wClose - wInit)
 
                         'SubItems
                         wInit = tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length)
-                        Dim SubItems As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length)
+                        Dim SubItems As String = tcode.Substring(wInit, wClose - wInit)
 
                         'IStyle
                         wInit = tcode.IndexOf(GarmeRixAttIStyleFlag, StartDetected) + GarmeRixAttIStyleFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleFlag, StartDetected) + GarmeRixAttIStyleFlag.Length)
-                        Dim IStyle As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleFlag, StartDetected) + GarmeRixAttIStyleFlag.Length)
+                        Dim IStyle As String = tcode.Substring(wInit, wClose - wInit)
 
                         'IStyleC
                         wInit = tcode.IndexOf(GarmeRixAttIStyleCFlag, StartDetected) + GarmeRixAttIStyleCFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleCFlag, StartDetected) + GarmeRixAttIStyleCFlag.Length)
-                        Dim IStyleC As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleCFlag, StartDetected) + GarmeRixAttIStyleCFlag.Length)
+                        Dim IStyleC As String = tcode.Substring(wInit, wClose - wInit)
 
                         'IStyleD
                         wInit = tcode.IndexOf(GarmeRixAttIStyleDFlag, StartDetected) + GarmeRixAttIStyleDFlag.Length
-                        [wEnd] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleDFlag, StartDetected) + GarmeRixAttIStyleDFlag.Length)
-                        Dim IStyleD As String = tcode.Substring(wInit, [wEnd] - wInit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttIStyleDFlag, StartDetected) + GarmeRixAttIStyleDFlag.Length)
+                        Dim IStyleD As String = tcode.Substring(wInit, wClose - wInit)
 
                         'Preparación de parámetros
                         Dim SDomainId As String = DomainId.ToString
@@ -549,19 +549,19 @@ Partial Public Class Enterprise
 
                         'MaxItems
                         Dim winit As Integer = tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length
-                        Dim [wend] As Integer = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length)
-                        Dim MaxItems As String = tcode.Substring(winit, [wend] - winit)
+                        Dim wClose As Integer = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttMaxItemsFlag, StartDetected) + GarmeRixAttMaxItemsFlag.Length)
+                        Dim MaxItems As String = tcode.Substring(winit, wClose - winit)
 
 
                         'Order
                         winit = tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length
-                        [wend] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length)
-                        Dim Order As String = tcode.Substring(winit, [wend] - winit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttOrderFlag, StartDetected) + GarmeRixAttOrderFlag.Length)
+                        Dim Order As String = tcode.Substring(winit, wClose - winit)
 
                         'SubItems
                         winit = tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length
-                        [wend] = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length)
-                        Dim SubItems As String = tcode.Substring(winit, [wend] - winit)
+                        wClose = tcode.IndexOf("""", tcode.IndexOf(GarmeRixAttSubItemsFlag, StartDetected) + GarmeRixAttSubItemsFlag.Length)
+                        Dim SubItems As String = tcode.Substring(winit, wClose - winit)
 
                         'Preparación de parámetros
                         Dim SDomainId As String = DomainId.ToString
